@@ -1,0 +1,431 @@
+Public Class ZPORTAL
+    Dim Abilitazione_ZPORTAL As String
+    Dim Registrazione_ZPORTAL As String
+    Public Shared LOG_LEVEL As String = "0"
+    Public Shared SSL_DISABLED As String = "N"
+    Public Shared MAX_LINES_ZP As String = "400"
+    Public Shared TRACCIATI As Tracciati_DB()
+    Public Shared Array_GRP As GRUPPI()
+    Public Shared FUSO As String
+    Public Shared LastWriteTime As String = ""
+    Public Shared LastWriteTimeDbDAT As String = ""
+    Public Shared Thread_FUSO As Boolean
+
+    Public Structure GRUPPI
+        Public Abilitazione As String
+        Public Nome_GRP As String
+        Public UserName As String
+        Public Password As String
+        Public Company As String
+        Public codiceAmbiente As String
+        Public applicativo As String
+        Public codiceTracciato As String
+        Public codiceImpianto As String
+        Public nomeFile As String
+        Public Time_Out As Integer
+        Public Thread As Boolean
+        Public URL As String
+        Public Path As String
+        Public ID_Group As String
+        Public Thread_Rec As Boolean
+        Public Time_Out_Rec As Integer
+        Public Inviati() As String
+        Public Ricevuti() As String
+        Public Feste() As String
+        Public Soggetti() As String
+        Public Badge() As String
+        Public Terminali_On_Off_Line() As TERMINALI
+        Public Lista_Term() As String
+        Public Elenco_Term_GAW() As String
+        Public Elenco_Term_GAW_Inviato() As String
+        Public Thread_GAW As Boolean
+        Public Thread_Ricevi_Anag As Boolean
+        Public GAW_Ottenuto_URL As Boolean
+        Public GAW_URL As String
+        Public Istanza As String
+        Public Database As String
+        Public DB_Utente As String
+        Public DB_Password As String
+        Public DB_Tracciato As String
+        Public DB_Uscita As String
+        Public DB_Entrata As String
+        Public DB_Applicativo As String
+        Public DB_WIN_AUTH As String
+        Public NO_URL_GAW As Boolean
+        Public PROXY_Enabled As String
+        Public PROXY_Server As String
+        Public PROXY_Port As Integer
+        Public PROXY_USER As String
+        Public PROXY_PWD As String
+        Public WL_Path As String
+        Public WL_TERM_Type As String
+        Public Ric_Anag As String
+        Public Ric_Anag_TIME As String
+    End Structure
+
+    Public Structure TERMINALI
+        Public MacAddress As String
+        Public Descrizione As String
+        Public Stato As String
+        Public Percorso As String
+        Public OffLineCheck As String
+    End Structure
+
+    Public Structure Tracciati_DB
+        Public Chiave As String
+        Public Istanza As String
+        Public WinAuth As String
+        Public Username As String
+        Public Pwd As String
+        Public InsertSQL As String
+        Public DB As String
+        Public Tabella As String
+        Public Contatore As Integer
+        Public nome_campo_contatore As String
+    End Structure
+
+    Protected Overrides Sub OnStart(ByVal args() As String)
+        WriteToEventLog("Started...", "", 0)
+
+        System.Threading.Thread.Sleep(2000)
+        FUSO = Elabora_Fuso_Pc()
+
+        Dim aTimer As New System.Timers.Timer
+        AddHandler aTimer.Elapsed, AddressOf Timer1_Tick
+
+        ' Setup Timer
+        aTimer.Enabled = True
+        aTimer.Interval = 15000
+
+    End Sub
+    Protected Overrides Sub OnStop()
+        Thread_FUSO = False
+        If Not Array_GRP Is Nothing Then
+            For index = 0 To Array_GRP.Count - 1
+                Array_GRP(index).Thread = False
+                Array_GRP(index).Thread_Rec = False
+                Array_GRP(index).Thread_GAW = False
+                Array_GRP(index).Thread_Ricevi_Anag = False
+            Next
+        End If
+        System.Threading.Thread.Sleep(2500)
+
+        If Not Array_GRP Is Nothing Then
+            For index = 1 To Array_GRP.Count - 1
+                Try
+                    If Not Array_GRP(index).Path Is Nothing Then
+                        If IO.Directory.Exists(Array_GRP(index).Path & "LOG\") Then
+                            If Not IO.File.Exists(Array_GRP(index).Path & "LOG\StopPortal.txt") Then
+                                IO.File.WriteAllText(Array_GRP(index).Path & "LOG\StopPortal.txt", "")
+                            End If
+                        End If
+                        If IO.File.Exists(Array_GRP(index).Path & "Lock.lck") Then
+                            IO.File.Delete(Array_GRP(index).Path & "Lock.lck")
+                        End If
+                    End If
+                Catch ex As Exception
+                    WriteToEventLog(Array_GRP(index).Nome_GRP & " - Create StopPortal.txt - " & ex.Message, "", 0)
+                End Try
+            Next
+        End If
+        WriteToEventLog("Stopped...", "", 0)
+    End Sub
+
+    Private Sub CheckOnline(ByVal i As Integer, ByVal mac As String)
+        Dim offlinetime As String
+        Dim msgtime As String
+        Dim onOffline As String
+        Dim LastMsg As String
+        Dim OfflineCheck As String
+        Dim FOLDER As String
+        Dim FOUND As Boolean
+        Dim TERM_TYPE As String
+        Dim NAME As String
+        Dim ABIL As String
+        Dim WHITE_LIST As String
+        Dim ON_OFF_LINE As String
+        Dim IP_ADD As String
+        Dim TERM_NR As String
+        Dim j As Integer
+
+        FOLDER = RicercaParametriINI_MAC(mac, "OUTPUT_PATH", Array_GRP(i).Nome_GRP) & RicercaParametriINI_MAC(mac, "FOLDER", Array_GRP(i).Nome_GRP)
+        If IO.File.Exists(FOLDER & "\LOG\LastMsg.txt") Then
+            LastMsg = IO.File.ReadAllText(FOLDER & "\LOG\LastMsg.txt")
+        Else
+            LastMsg = GetINIString("LAST_MSG", "", mac, "")
+        End If
+        OfflineCheck = RicercaParametriINI_MAC(mac, "OFFLINE_CHECK_INTERVAL", Array_GRP(i).Nome_GRP)
+        offlinetime = Format(DateAdd(Microsoft.VisualBasic.DateInterval.Minute, (IIf(OfflineCheck = "", 5, Val(OfflineCheck))) * -1, Now), "yyyyMMddHHmmss")
+        NAME = GetINIString("NAME", "", mac, "")
+        TERM_NR = GetINIString("TERM_NR", "", mac, "")
+        IP_ADD = GetINIString("IP_ADD", "", mac, "")
+        TERM_TYPE = RicercaParametriINI_MAC(mac, "TERM_TYPE", Array_GRP(i).Nome_GRP)
+        If TERM_TYPE = "BATCH" Then ON_OFF_LINE = "OF" Else If TERM_TYPE = "ON-LINE" Then ON_OFF_LINE = "ON" Else If TERM_TYPE = "SEMI-ON-LINE" Then ON_OFF_LINE = "OD"
+
+        msgtime = Mid(LastMsg, 5, 4) & Mid(LastMsg, 3, 2) & Left(LastMsg, 2) & Right(LastMsg, 6)
+        WHITE_LIST = RicercaParametriINI_MAC(mac, "WHITE_LIST", Array_GRP(i).Nome_GRP)
+        ABIL = RicercaParametriINI_MAC(mac, "USERS_PORTAL", Array_GRP(i).Nome_GRP)
+        If ABIL = "" Then ABIL = "Y"
+        If WHITE_LIST = "" Then WHITE_LIST = "N"
+        FOUND = False
+        If Array_GRP(i).Lista_Term Is Nothing Then
+            FOUND = False
+        Else
+            For j = 0 To Array_GRP(i).Lista_Term.Count - 1
+                If Left(Array_GRP(i).Lista_Term(j), InStr(Array_GRP(i).Lista_Term(j), "|") - 1) = mac Then
+                    FOUND = True
+                    Exit For
+                End If
+            Next
+        End If
+        If Not FOUND Then
+            If Array_GRP(i).Lista_Term Is Nothing Then
+                ReDim Preserve Array_GRP(i).Lista_Term(0)
+            Else
+                ReDim Preserve Array_GRP(i).Lista_Term(Array_GRP(i).Lista_Term.Count)
+            End If
+            Array_GRP(i).Lista_Term(Array_GRP(i).Lista_Term.Count - 1) = mac & "|" & WHITE_LIST & "|" & ABIL
+        Else
+            Array_GRP(i).Lista_Term(j) = mac & "|" & WHITE_LIST & "|" & ABIL
+        End If
+        FOUND = False
+        If offlinetime > msgtime Then
+            onOffline = "O"
+        Else
+            onOffline = "X"
+        End If
+        If Array_GRP(i).Terminali_On_Off_Line Is Nothing Then
+            FOUND = False
+        Else
+            For j = 0 To Array_GRP(i).Terminali_On_Off_Line.Count - 1
+                If Array_GRP(i).Terminali_On_Off_Line(j).MacAddress = mac Then
+                    FOUND = True
+                    Exit For
+                End If
+            Next
+        End If
+        If Not FOUND Then
+            If Array_GRP(i).Terminali_On_Off_Line Is Nothing Then
+                ReDim Preserve Array_GRP(i).Terminali_On_Off_Line(0)
+            Else
+                ReDim Preserve Array_GRP(i).Terminali_On_Off_Line(Array_GRP(i).Terminali_On_Off_Line.Count)
+            End If
+            Array_GRP(i).Terminali_On_Off_Line(Array_GRP(i).Terminali_On_Off_Line.Count - 1).MacAddress = mac
+            Array_GRP(i).Terminali_On_Off_Line(Array_GRP(i).Terminali_On_Off_Line.Count - 1).Stato = onOffline
+            Array_GRP(i).Terminali_On_Off_Line(Array_GRP(i).Terminali_On_Off_Line.Count - 1).Descrizione = NAME
+            Array_GRP(i).Terminali_On_Off_Line(Array_GRP(i).Terminali_On_Off_Line.Count - 1).Percorso = FOLDER
+            Array_GRP(i).Terminali_On_Off_Line(Array_GRP(i).Terminali_On_Off_Line.Count - 1).OffLineCheck = OfflineCheck
+        Else
+            Array_GRP(i).Terminali_On_Off_Line(j).Stato = onOffline
+            Array_GRP(i).Terminali_On_Off_Line(j).Descrizione = NAME
+            Array_GRP(i).Terminali_On_Off_Line(j).Percorso = FOLDER
+            Array_GRP(i).Terminali_On_Off_Line(j).OffLineCheck = OfflineCheck
+
+        End If
+        FOUND = False
+        If Array_GRP(i).Elenco_Term_GAW Is Nothing Then
+            FOUND = False
+        Else
+            For j = 0 To Array_GRP(i).Elenco_Term_GAW.Count - 1
+                If Not Array_GRP(i).Elenco_Term_GAW(j) = "|D" Then
+                    If Mid(Array_GRP(i).Elenco_Term_GAW(j), InStr(Array_GRP(i).Elenco_Term_GAW(j), "|") + 1, InStr(InStr(Array_GRP(i).Elenco_Term_GAW(j), "|") + 1, Array_GRP(i).Elenco_Term_GAW(j), "|") - InStr(Array_GRP(i).Elenco_Term_GAW(j), "|") - 1) = mac Then
+                        FOUND = True
+                        Exit For
+                    End If
+                End If
+            Next
+        End If
+        If Not FOUND Then
+            If Array_GRP(i).Elenco_Term_GAW Is Nothing Then
+                ReDim Preserve Array_GRP(i).Elenco_Term_GAW(0)
+                Array_GRP(i).Elenco_Term_GAW(0) = TERM_NR & "|" & mac & "|" & IP_ADD & "|" & NAME & "|" & ON_OFF_LINE & "|" & onOffline
+            Else
+                ReDim Preserve Array_GRP(i).Elenco_Term_GAW(Array_GRP(i).Elenco_Term_GAW.Count)
+                Array_GRP(i).Elenco_Term_GAW(Array_GRP(i).Elenco_Term_GAW.Count - 1) = TERM_NR & "|" & mac & "|" & IP_ADD & "|" & NAME & "|" & ON_OFF_LINE & "|" & onOffline
+            End If
+        Else
+            Array_GRP(i).Elenco_Term_GAW(j) = TERM_NR & "|" & mac & "|" & IP_ADD & "|" & NAME & "|" & ON_OFF_LINE & "|" & onOffline
+        End If
+
+    End Sub
+    Private Sub CheckOnline2(ByVal i As Integer, ByVal mac As String,
+    ByVal Percorso As String, ByVal OfflineCheck As String)
+        Dim offlinetime As String
+        Dim msgtime As String
+        Dim onOffline As String
+        Dim LastMsg As String
+        Dim j As Integer
+
+        If IO.File.Exists(Percorso & "\LOG\LastMsg.txt") Then
+            LastMsg = IO.File.ReadAllText(Percorso & "\LOG\LastMsg.txt")
+        Else
+            LastMsg = GetINIString("LAST_MSG", "", mac, "")
+        End If
+        If OfflineCheck = "" Then OfflineCheck = 5
+        offlinetime = Format(DateAdd(Microsoft.VisualBasic.DateInterval.Minute, Val(OfflineCheck) * -1, Now), "yyyyMMddHHmmss")
+
+        msgtime = Mid(LastMsg, 5, 4) & Mid(LastMsg, 3, 2) & Left(LastMsg, 2) & Right(LastMsg, 6)
+        If offlinetime > msgtime Then
+            onOffline = "O"
+        Else
+            onOffline = "X"
+        End If
+        If Not Array_GRP(i).Terminali_On_Off_Line Is Nothing Then
+            For j = 0 To Array_GRP(i).Terminali_On_Off_Line.Count - 1
+                If Array_GRP(i).Terminali_On_Off_Line(j).MacAddress = mac Then
+                    Array_GRP(i).Terminali_On_Off_Line(j).Stato = onOffline
+                End If
+            Next
+        End If
+        If Array_GRP(i).Elenco_Term_GAW Is Nothing Then
+        Else
+            For j = 0 To Array_GRP(i).Elenco_Term_GAW.Count - 1
+                If Not Array_GRP(i).Elenco_Term_GAW(j) = "|D" Then
+                    If Mid(Array_GRP(i).Elenco_Term_GAW(j),
+                           InStr(Array_GRP(i).Elenco_Term_GAW(j), "|") + 1,
+                           InStr(InStr(Array_GRP(i).Elenco_Term_GAW(j), "|") + 1,
+                                 Array_GRP(i).Elenco_Term_GAW(j), "|") -
+                           InStr(Array_GRP(i).Elenco_Term_GAW(j), "|") - 1) = mac Then
+                        Mid(Array_GRP(i).Elenco_Term_GAW(j), InStrRev(Array_GRP(i).Elenco_Term_GAW(j), "|") + 1) = onOffline
+                        Exit For
+                    End If
+                End If
+            Next
+        End If
+    End Sub
+
+    Private Sub Check_Terminali_Su_Gruppo()
+        Dim i, j As Integer
+        For i = 1 To Array_GRP.Count - 1
+            If Not Array_GRP(i).Terminali_On_Off_Line Is Nothing Then
+                For j = 0 To Array_GRP(i).Terminali_On_Off_Line.Count - 1
+                    If Array_GRP(i).Terminali_On_Off_Line(j).MacAddress <> "" Then
+                        If UCase(GetINIString("GROUP", "", Array_GRP(i).Terminali_On_Off_Line(j).MacAddress, "")) <> UCase(Array_GRP(i).Nome_GRP) Then
+                            Array_GRP(i).Terminali_On_Off_Line(j).Stato = ""
+                            Array_GRP(i).Terminali_On_Off_Line(j).Descrizione = ""
+                            Array_GRP(i).Terminali_On_Off_Line(j).MacAddress = ""
+                            Array_GRP(i).Terminali_On_Off_Line(j).Percorso = ""
+                            Array_GRP(i).Terminali_On_Off_Line(j).OffLineCheck = ""
+                        End If
+                    End If
+                Next
+            End If
+        Next
+    End Sub
+    Private Sub Resetta_inviati(ByVal i As Integer)
+        Array_GRP(i).Elenco_Term_GAW_Inviato = Nothing
+        For j = 0 To Array_GRP(i).Elenco_Term_GAW.Count - 1
+            If j = 0 Then
+                ReDim Array_GRP(i).Elenco_Term_GAW_Inviato(0)
+            Else
+                ReDim Preserve Array_GRP(i).Elenco_Term_GAW_Inviato(j)
+            End If
+            Array_GRP(i).Elenco_Term_GAW_Inviato(j) = Array_GRP(i).Elenco_Term_GAW(j)
+        Next
+    End Sub
+    Private Function Registra_Gruppo_Zportal(ByVal index As Integer) As String
+        Dim Strings As String
+        Dim url As String = ""
+        Dim Mycred As System.Net.NetworkCredential
+        Dim Myproxy As System.Net.WebProxy
+        Dim registerterminal As Z_PORTAL.registerterminal.usws_fwbregisterterminalWSService
+        Try
+            url = Array_GRP(index).URL
+            url = url + "usws_fwbregisterterminal"
+            registerterminal = New Z_PORTAL.registerterminal.usws_fwbregisterterminalWSService
+
+            registerterminal.Url = url
+
+            If Array_GRP(index).PROXY_Enabled = "Y" And Not Array_GRP(index).PROXY_Server = "" Then
+                Myproxy = New System.Net.WebProxy(Array_GRP(index).PROXY_Server, Array_GRP(index).PROXY_Port)
+                Mycred = New System.Net.NetworkCredential(Array_GRP(index).PROXY_USER, Array_GRP(index).PROXY_PWD)
+                Myproxy.Credentials = Mycred
+                registerterminal.Proxy = Myproxy
+            End If
+
+            WriteToEventLog(Array_GRP(index).Nome_GRP & " - INVIATO RICHIESTA REGISTRAZIONE GRUPPO: " & Array_GRP(index).ID_Group, Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
+            If SSL_DISABLED = "Y" Then
+                System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslerror As System.Net.Security.SslPolicyErrors) sslerror = System.Net.Security.SslPolicyErrors.None
+            End If
+            Strings = registerterminal.usws_fwbregisterterminal_Run(Array_GRP(index).UserName, Array_GRP(index).Password, Array_GRP(index).codiceAmbiente, Array_GRP(index).ID_Group, Array_GRP(index).codiceImpianto, "Z-GATE " & Array_GRP(index).Nome_GRP)
+            If SSL_DISABLED = "Y" Then
+                System.Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
+            End If
+
+            If UCase(Left(Strings, 4)) = "TRUE" Or UCase(Strings) = "FALSE|ALREADY REGISTERED" Then
+                WriteToEventLog(Array_GRP(index).Nome_GRP & " - REGISTRAZIONE GRUPPO: " & Array_GRP(index).ID_Group & " AVVENUTA CON SUCCESSO" & IIf(UCase(Strings) = "FALSE|ALREADY REGISTERED", " (GRUPPO GIA' REGISTRATO PRECEDENTEMENTE)", ""), Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
+                WriteINIString(Array_GRP(index).Nome_GRP, "Z-PORTAL_REGISTERED", "Y", "")
+                Return "Y"
+            Else
+                WriteToEventLog(Array_GRP(index).Nome_GRP & " - INVIATO RICHIESTA REGISTRAZIONE GRUPPO: " & Array_GRP(index).ID_Group, Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
+                If SSL_DISABLED = "Y" Then
+                    System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslerror As System.Net.Security.SslPolicyErrors) sslerror = System.Net.Security.SslPolicyErrors.None
+                End If
+                Strings = registerterminal.usws_fwbregisterterminal_Run(Array_GRP(index).UserName, Array_GRP(index).Password, Array_GRP(index).codiceAmbiente, Array_GRP(index).ID_Group, Array_GRP(index).codiceImpianto, "Z-GATE " & Array_GRP(index).Nome_GRP)
+
+                If SSL_DISABLED = "Y" Then
+                    System.Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
+                End If
+                If UCase(Left(Strings, 4)) = "TRUE" Then
+                    WriteToEventLog(Array_GRP(index).Nome_GRP & " - REGISTRAZIONE GRUPPO: " & Array_GRP(index).ID_Group & " AVVENUTA CON SUCCESSO", Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
+                    WriteINIString(Array_GRP(index).Nome_GRP, "Z-PORTAL_REGISTERED", "Y", "")
+                    Return "Y"
+                Else
+                    WriteToEventLog(Array_GRP(index).Nome_GRP & " - REGISTRAZIONE GRUPPO: " & Array_GRP(index).ID_Group & " FALLITA " & Strings, Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
+                    WriteINIString(Array_GRP(index).Nome_GRP, "Z-PORTAL_REGISTERED", "N", "")
+                    Return "N"
+                End If
+            End If
+
+        Catch ex As Exception
+            WriteToEventLog(Array_GRP(index).ID_Group & " - " & url & " " & ex.Message, Array_GRP(index).Path & "LOG\ZPORTAL.log", 0)
+            WriteINIString(Array_GRP(index).Nome_GRP, "Z-PORTAL_REGISTERED", "N", "")
+            Return "N"
+        End Try
+
+    End Function
+    Private Function Richiedi_Configurazione_Terminale(ByVal index As Integer, ByVal Nr_Term As String) As Boolean
+        Dim url As String
+        Dim Strings As String
+        Dim Mycred As System.Net.NetworkCredential
+        Dim Myproxy As System.Net.WebProxy
+
+        Dim getconf As Z_PORTAL.getconfGAW.gaws_fgetconfWSService
+        Try
+            url = ""
+            getconf = New Z_PORTAL.getconfGAW.gaws_fgetconfWSService
+
+            If Not Array_GRP(index).GAW_Ottenuto_URL Then Return False
+            url = Array_GRP(index).GAW_URL
+            If url = "" Then Return False
+            getconf.Url = url & "gaws_fgetconf"
+
+            If Array_GRP(index).PROXY_Enabled = "Y" And Not Array_GRP(index).PROXY_Server = "" Then
+                Myproxy = New System.Net.WebProxy(Array_GRP(index).PROXY_Server, Array_GRP(index).PROXY_Port)
+                Mycred = New System.Net.NetworkCredential(Array_GRP(index).PROXY_USER, Array_GRP(index).PROXY_PWD)
+                Myproxy.Credentials = Mycred
+                getconf.Proxy = Myproxy
+            End If
+
+            If SSL_DISABLED = "Y" Then
+                System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslerror As System.Net.Security.SslPolicyErrors) sslerror = System.Net.Security.SslPolicyErrors.None
+            End If
+            Strings = getconf.gaws_fgetconf_Run(Array_GRP(index).UserName, Array_GRP(index).Password, Array_GRP(index).codiceAmbiente, Array_GRP(index).ID_Group, Array_GRP(index).codiceImpianto, Nr_Term, "1", "A")
+            WriteToEventLog(Array_GRP(index).Nome_GRP & " - INVIATO RICHIESTA CONFIGURAZIONE TERMINALE: " & Array_GRP(index).ID_Group & " TERMINALE " & Nr_Term, Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
+            If SSL_DISABLED = "Y" Then
+                System.Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
+            End If
+            If Left(Strings, 2) = "OK" Then
+                WriteToEventLog(Array_GRP(index).Nome_GRP & " - RICHIESTA CONFIGURAZIONE TERMINALE AVVENUTA CON SUCCESSO : " & Array_GRP(index).ID_Group & " TERMINALE " & Nr_Term, Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
+                Return True
+            Else
+                WriteToEventLog(Array_GRP(index).Nome_GRP & " - RICHIESTA CONFIGURAZIONE TERMINALE FALLITA : " & Array_GRP(index).ID_Group & " TERMINALE " & Nr_Term, Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
+                Return False
+            End If
+
+        Catch ex As Exception
+            WriteToEventLog(Array_GRP(index).Nome_GRP & " - RICHIESTA CONFIGURAZIONE TERMINALE FALLITA : " & Array_GRP(index).ID_Group & " TERMINALE " & Nr_Term & " ERRORE " & ex.Message, Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
+            Return False
+        End Try
+    End Function
+End Class
