@@ -120,6 +120,69 @@ Public Class Receive_File
     End Sub
 
     ''' <summary>
+    ''' Worker of the group: every Time_Out_Rec seconds sends the keep-alive and carries out each command
+    ''' line received after the header, "<id>|<terminal>-<event>" or "<id>|GAWsetrelays|...", acknowledging
+    ''' the id of each command carried out. Table names: ALARMS, REASONS, HOLIDAYS, SUBJECTS, BADGES,
+    ''' WL_SUBJECTS, WL_BADGES.
+    ''' </summary>
+    Public Sub Receive()
+        Do While Array_GRP(index).Thread_Rec
+            Try
+                If Chiamata_WS(True, "", 0, "0000") And Not Array_GRP(index).Ricevuti Is Nothing Then
+                    Dim Comandi() As String = Array_GRP(index).Ricevuti
+                    For I = 1 To Comandi.Count - 1
+                        Dim riga As String = Comandi(I).Trim
+                        If InStr(riga, "|") > 0 Then
+                            Dim id_comando As String = Left(riga, InStr(riga, "|") - 1)
+                            Dim evento As String = Mid(riga, InStr(riga, "|") + 1)
+                            Dim terminale As String = "0000"
+                            Dim eseguito As Boolean = False
+                            If Mid(evento, 5, 1) = "-" Then
+                                terminale = Left(evento, 4)
+                                evento = Mid(evento, 6)
+                            End If
+                            If evento = allarmi Then
+                                eseguito = Chiamata_WS(False, "ALARMS", 1, terminale)
+                            ElseIf evento = causali Then
+                                eseguito = Chiamata_WS(False, "REASONS", 2, terminale)
+                            ElseIf evento = festivita Then
+                                If Chiamata_WS(False, "HOLIDAYS", 3, terminale) Then
+                                    Dim bAnnoCorr As Boolean = Chiamata_WS(False, "HOLIDAYS", 4, terminale) AndAlso Array_GRP(index).Ricevuti.Count > 1
+                                    Dim bAnnoSucc As Boolean = Chiamata_WS(False, "HOLIDAYS", 5, terminale) AndAlso Array_GRP(index).Ricevuti.Count > 1
+                                    Crea_File_FESTE(bAnnoCorr Or bAnnoSucc, terminale, bAnnoCorr, bAnnoSucc)
+                                    eseguito = True
+                                End If
+                            ElseIf evento = anagrafiche1 Or evento = anagrafiche2 Then
+                                ' subjectschanged serves the terminals without white list, whitelistchanged those with it.
+                                Dim W_List As String = IIf(evento = anagrafiche2, "Y", "N")
+                                eseguito = Chiamata_WS(False, IIf(W_List = "Y", "WL_SUBJECTS", "SUBJECTS"), IIf(W_List = "Y", 8, 6), terminale) AndAlso Chiamata_WS(False, IIf(W_List = "Y", "WL_BADGES", "BADGES"), IIf(W_List = "Y", 9, 7), terminale)
+                                If eseguito And Cerca_Parametro_Terminali(W_List, "Y") Then Crea_File_Anagrafiche(W_List, "Y", terminale)
+                            ElseIf evento = Get_Conf_GAW Then
+                                eseguito = Chiamata_WS(False, "", 98, terminale, id_comando)
+                            ElseIf evento.StartsWith(Get_Rele_GAW) Then
+                                Gestione_Msg_Relays(evento, index)
+                                eseguito = True
+                            ElseIf evento = Delete_GROUP Then
+                                eseguito = Chiamata_WS(False, "", 99, terminale, Delete_GROUP)
+                            ElseIf evento = Riscarica_GAW Then
+                                Dim Invio As New SendFile(index, "A", True, terminale)
+                                Invio.Send_File()
+                                eseguito = True
+                            ElseIf evento = Stato_Terminali_GAW Then
+                                eseguito = Chiamata_WS(False, "", 99, terminale)
+                            End If
+                            If eseguito Then Inserisci_Risposta_Processata(id_comando)
+                        End If
+                    Next
+                End If
+            Catch ex As Exception
+                Support.WriteToEventLog(Array_GRP(index).Nome_GRP & " - Receive - " & ex.Message, Array_GRP(index).Path & "LOG\ZPORTAL.log", 0)
+            End Try
+            System.Threading.Thread.Sleep(Array_GRP(index).Time_Out_Rec * 1000)
+        Loop
+    End Sub
+
+    ''' <summary>
     ''' Queues a processed command ID so the next keep-alive sends it as an acknowledgement; ID "0"
     ''' is never queued. The list is cleared after each keep-alive call returns.
     ''' </summary>
@@ -292,7 +355,7 @@ Public Class Receive_File
                 If Not Array_GRP(index).Elenco_Term_GAW_Inviato Is Nothing Then
                     For I = 0 To Array_GRP(index).Elenco_Term_GAW_Inviato.Count - 1
                         If Not Right(Array_GRP(index).Elenco_Term_GAW_Inviato(I), 2) = "|D" Then
-                            w_ID_Term = w_ID_Term & vbLf & Array_GRP(index).Elenco_Term_GAW_Inviato(I) & "|" & Z_PORTAL.FUSO
+                            w_ID_Term = w_ID_Term & vbLf & Array_GRP(index).Elenco_Term_GAW_Inviato(I) & "|" & ZPORTAL.FUSO
                         End If
                     Next
                 End If

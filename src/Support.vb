@@ -2,8 +2,78 @@ Imports System.Runtime.InteropServices
 Imports System.IO
 
 Public Class Support
-    Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-    Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
+    ' Le due funzioni lavorano sul file INI come le omonime di kernel32: sezioni tra [ ], righe chiave=valore,
+    ' sezione e chiave confrontate senza distinguere maiuscole e minuscole.
+    Private Shared ReadOnly INI_Lock As New Object
+
+    ' Con lpKeyName Nothing cancella la sezione, con lpString Nothing la chiave; altrimenti scrive il valore
+    ' creando file, sezione o chiave se mancano e lasciando com'erano le altre righe.
+    Public Shared Function WritePrivateProfileString(ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
+        SyncLock INI_Lock
+            If (lpKeyName Is Nothing Or lpString Is Nothing) And Not File.Exists(lpFileName) Then Return 1
+            Dim righe As New List(Of String)
+            If File.Exists(lpFileName) Then righe.AddRange(File.ReadAllLines(lpFileName))
+            Dim inizio As Integer = -1, fine As Integer = righe.Count, posizione As Integer = -1
+            For i = 0 To righe.Count - 1
+                Dim riga As String = righe(i).Trim
+                If riga.StartsWith("[") Then
+                    If inizio >= 0 Then
+                        fine = i
+                        Exit For
+                    End If
+                    If String.Equals(riga.Trim("["c, "]"c).Trim, lpApplicationName, StringComparison.OrdinalIgnoreCase) Then inizio = i
+                ElseIf inizio >= 0 And posizione < 0 And lpKeyName IsNot Nothing And riga.Contains("=") Then
+                    If String.Equals(Left(riga, InStr(riga, "=") - 1).Trim, lpKeyName, StringComparison.OrdinalIgnoreCase) Then posizione = i
+                End If
+            Next
+            If lpKeyName Is Nothing Then
+                If inizio >= 0 Then righe.RemoveRange(inizio, fine - inizio)
+            ElseIf lpString Is Nothing Then
+                If posizione >= 0 Then righe.RemoveAt(posizione)
+            ElseIf posizione >= 0 Then
+                righe(posizione) = lpKeyName & "=" & lpString
+            ElseIf inizio >= 0 Then
+                Do While fine > inizio + 1 AndAlso righe(fine - 1).Trim = ""
+                    fine = fine - 1
+                Loop
+                righe.Insert(fine, lpKeyName & "=" & lpString)
+            Else
+                righe.Add("[" & lpApplicationName & "]")
+                righe.Add(lpKeyName & "=" & lpString)
+            End If
+            File.WriteAllText(lpFileName, String.Join(vbCrLf, righe) & vbCrLf)
+        End SyncLock
+        Return 1
+    End Function
+
+    ' Restituisce in lpReturnedString il valore della chiave (o lpDefault) e la sua lunghezza; con
+    ' lpApplicationName Nothing l'elenco delle sezioni separate da vbNullChar.
+    Public Shared Function GetPrivateProfileString(ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByRef lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
+        Dim risultato As String = lpDefault
+        Dim trovato As Boolean = False
+        Dim sezioni As New List(Of String)
+        Dim sezione As String = Nothing
+        SyncLock INI_Lock
+            If File.Exists(lpFileName) Then
+                For Each riga As String In File.ReadAllLines(lpFileName)
+                    riga = riga.Trim
+                    If riga.StartsWith("[") Then
+                        sezione = riga.Trim("["c, "]"c).Trim
+                        sezioni.Add(sezione)
+                    ElseIf Not trovato And lpApplicationName IsNot Nothing And String.Equals(sezione, lpApplicationName, StringComparison.OrdinalIgnoreCase) And riga.Contains("=") Then
+                        If String.Equals(Left(riga, InStr(riga, "=") - 1).Trim, lpKeyName, StringComparison.OrdinalIgnoreCase) Then
+                            risultato = Mid(riga, InStr(riga, "=") + 1).Trim
+                            trovato = True
+                        End If
+                    End If
+                Next
+            End If
+        End SyncLock
+        If lpApplicationName Is Nothing Then risultato = String.Join(vbNullChar, sezioni)
+        risultato = Left(risultato & "", nSize - 1)
+        lpReturnedString = risultato
+        Return risultato.Length
+    End Function
     Public Shared Sub DeleteKey(ByVal sSection As String, ByVal sKey As String, Optional ByVal File_Ini As String = "")
         'Cancellazione di tutte le chiavi Key appartenenti alla sezione Section.
         'Normalmente il pacchetto desktop cerca nel file Z-GATE.INI presente nella TMP dell'operatore

@@ -10,6 +10,7 @@ Public Class ZPORTAL
     Public Shared LastWriteTime As String = ""
     Public Shared LastWriteTimeDbDAT As String = ""
     Public Shared Thread_FUSO As Boolean
+    Private Thread_URL_GAW As New Dictionary(Of Integer, System.Threading.Thread)
 
     Public Structure GRUPPI
         Public Abilitazione As String
@@ -131,6 +132,114 @@ Public Class ZPORTAL
         WriteToEventLog("Stopped...", "", 0)
     End Sub
 
+    ' Ciclo principale: ogni 15 secondi rilegge Z-GATE.ini, configura i gruppi e avvia una sola volta i loro thread.
+    Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
+        Dim Sezioni() As String
+        Dim Elenco As String = ""
+        Dim i, j As Integer
+        sender.Enabled = False
+        Try
+            LOG_LEVEL = GetINIString("LOG_LEVEL", "0", "GLOBAL")
+            SSL_DISABLED = GetINIString("SSL_DISABLED", "N", "GLOBAL")
+            MAX_LINES_ZP = GetINIString("MAX_LINES_ZP", "400", "GLOBAL")
+            GetPrivateProfileString(Nothing, Nothing, "", Elenco, 32767, System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\Z-GATE.ini")
+            Sezioni = Elenco.Split(vbNullChar)
+            If TRACCIATI Is Nothing Then ReDim TRACCIATI(0)
+            If Array_GRP Is Nothing Then ReDim Array_GRP(0)
+            For Each Sezione As String In Sezioni
+                If GetINIString("GROUP_NR", "", Sezione) <> "" And GetINIString("GROUP_PATH", "", Sezione) <> "" Then
+                    If Not Array_GRP.Any(Function(g) UCase(g.Nome_GRP) = UCase(Sezione)) Then
+                        ReDim Preserve Array_GRP(Array_GRP.Count)
+                        Array_GRP(Array_GRP.Count - 1).Nome_GRP = Sezione
+                    End If
+                End If
+            Next
+
+            For i = 1 To Array_GRP.Count - 1
+                Try
+                    Abilitazione_ZPORTAL = RicercaParametriINI("Z-PORTAL_ENABLED", Array_GRP(i).Nome_GRP, True)
+                    If GetINIString("GROUP_NR", "", Array_GRP(i).Nome_GRP) = "" Or Abilitazione_ZPORTAL <> "Y" Then
+                        Array_GRP(i).Thread = False
+                        Array_GRP(i).Thread_Rec = False
+                        Array_GRP(i).Thread_GAW = False
+                        Array_GRP(i).Thread_Ricevi_Anag = False
+                        Continue For
+                    End If
+                    Popola_Elementi_Thread_WS(i)
+                    Array_GRP(i).Abilitazione = RicercaParametriINI("Z-PORTAL_MODE", Array_GRP(i).Nome_GRP, True)
+
+                    For Each Mac As String In Sezioni
+                        If UCase(GetINIString("GROUP", "", Mac)) = UCase(Array_GRP(i).Nome_GRP) Then
+                            j = -1
+                            If Not Array_GRP(i).Terminali_On_Off_Line Is Nothing Then j = Array.FindIndex(Array_GRP(i).Terminali_On_Off_Line, Function(t) t.MacAddress = Mac)
+                            If j < 0 Then
+                                CheckOnline(i, Mac)
+                            Else
+                                CheckOnline2(i, Mac, Array_GRP(i).Terminali_On_Off_Line(j).Percorso, Array_GRP(i).Terminali_On_Off_Line(j).OffLineCheck)
+                            End If
+                            If GetINIString("NEW_CONF", "", Mac) = "R" AndAlso Richiedi_Configurazione_Terminale(i, GetINIString("TERM_NR", "", Mac)) Then
+                                WriteINIString(Mac, "NEW_CONF", "N")
+                            End If
+                        End If
+                    Next
+                    ' I terminali passati ad un altro gruppo restano nell'elenco GAW come "|D"
+                    If Not Array_GRP(i).Elenco_Term_GAW Is Nothing Then
+                        For j = 0 To Array_GRP(i).Elenco_Term_GAW.Count - 1
+                            If UCase(GetINIString("GROUP", "", Array_GRP(i).Elenco_Term_GAW(j).Split("|")(1))) <> UCase(Array_GRP(i).Nome_GRP) Then Array_GRP(i).Elenco_Term_GAW(j) = "|D"
+                        Next
+                    End If
+
+                    Registrazione_ZPORTAL = GetINIString("Z-PORTAL_REGISTERED", "", Array_GRP(i).Nome_GRP)
+                    If Registrazione_ZPORTAL <> "Y" And Array_GRP(i).URL <> "" Then Registrazione_ZPORTAL = Registra_Gruppo_Zportal(i)
+
+                    If Not Array_GRP(i).Thread Then
+                        WriteToEventLog(Array_GRP(i).Nome_GRP & " - GRUPPO CONFIGURATO, MODO " & Array_GRP(i).Abilitazione, Array_GRP(i).Path & "LOG\ZPORTAL.log", 1)
+                        Array_GRP(i).Thread = True
+                        Avvia_Thread(AddressOf New SendFile(i, Array_GRP(i).Abilitazione, False).Send_File, i, "Send_File")
+                    End If
+                    If Not Array_GRP(i).Thread_Rec And Array_GRP(i).URL <> "" Then
+                        Array_GRP(i).Thread_Rec = True
+                        Avvia_Thread(AddressOf New Receive_File(i).Receive, i, "Receive")
+                    End If
+                    If Not Array_GRP(i).Thread_Ricevi_Anag Then
+                        Array_GRP(i).Thread_Ricevi_Anag = True
+                        Avvia_Thread(AddressOf New Ricevi_Anagrafiche(i).d, i, "Ricevi_Anagrafiche")
+                    End If
+                    If Not Array_GRP(i).GAW_Ottenuto_URL AndAlso Not (Thread_URL_GAW.ContainsKey(i) AndAlso Thread_URL_GAW(i).IsAlive) Then
+                        Thread_URL_GAW(i) = Avvia_Thread(AddressOf New GetURLGAW(i).GET_URL_GAW, i, "GET_URL_GAW")
+                    End If
+                    If Array_GRP(i).GAW_Ottenuto_URL And Array_GRP(i).GAW_URL <> "" And Not Array_GRP(i).Elenco_Term_GAW Is Nothing Then
+                        If Array_GRP(i).Elenco_Term_GAW_Inviato Is Nothing OrElse Not Array_GRP(i).Elenco_Term_GAW.SequenceEqual(Array_GRP(i).Elenco_Term_GAW_Inviato) Then
+                            Resetta_inviati(i)
+                            If Not Array_GRP(i).Thread_GAW Then
+                                Array_GRP(i).Thread_GAW = True
+                                Avvia_Thread(AddressOf New RegisterGAW(i).Register, i, "Register GAW")
+                            End If
+                        End If
+                    End If
+                Catch ex As Exception
+                    WriteToEventLog(Array_GRP(i).Nome_GRP & " - Timer1_Tick - " & ex.Message, "", 0)
+                End Try
+            Next
+            Check_Terminali_Su_Gruppo()
+
+            If Not Thread_FUSO Then
+                Thread_FUSO = True
+                Avvia_Thread(AddressOf New Check_FUSO_GAW().GET_FUSO, 0, "GET_FUSO")
+            End If
+        Catch ex As Exception
+            WriteToEventLog("Timer1_Tick - " & ex.Message, "", 0)
+        Finally
+            sender.Enabled = True
+        End Try
+    End Sub
+    Private Function Avvia_Thread(ByVal Lavoro As System.Threading.ThreadStart, ByVal index As Integer, ByVal Nome As String) As System.Threading.Thread
+        Dim T As New System.Threading.Thread(Lavoro)
+        T.IsBackground = True
+        T.Start()
+        WriteToEventLog(Array_GRP(index).Nome_GRP & " - AVVIATO " & Nome, "", 1)
+        Return T
+    End Function
     Private Sub CheckOnline(ByVal i As Integer, ByVal mac As String)
         Dim offlinetime As String
         Dim msgtime As String
