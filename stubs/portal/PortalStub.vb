@@ -6,8 +6,8 @@
 '   <group>\commands.txt      command lines handed out, once, on the next keep-alive
 '   <group>\conf_<term>.txt   configuration handed out by gaws_fgetconf S
 ' where <group> is the group's UID|GROUP_NR with "|" turned into "_". What it receives (keep-alive
-' status, acknowledgements, punch and transaction files, registrations) is stored under <group>\.
-Module PortalStub
+' status, acknowledgements, transaction files, registrations) is stored under <group>\, punch files under punches\.
+Public Module PortalStub
     Dim Dati As String
 
     Sub Main(ByVal args() As String)

@@ -1,0 +1,66 @@
+' Shared set-up of the tests: the portal stand-in in this process on a free port of this machine, a
+' temporary folder, and the Z-GATE.ini where the program looks for it (beside the test assembly).
+<SetUpFixture>
+Public Class Ambiente
+    Public Shared Radice, DatiStub, Portale As String
+    Public Shared ReadOnly Cartella_Programma As String = Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory)
+    Public Shared ReadOnly INI As String = Path.Combine(Cartella_Programma, "Z-GATE.ini")
+    Public Shared Servizio As ZPORTAL
+
+    <OneTimeSetUp>
+    Public Sub Avvia()
+        Radice = Path.Combine(Path.GetTempPath(), "zportal-tests-" & Guid.NewGuid().ToString("N"))
+        DatiStub = Path.Combine(Radice, "stub")
+        Directory.CreateDirectory(Path.Combine(DatiStub, "tables"))
+        File.WriteAllText(Path.Combine(DatiStub, "users.txt"), "demo|secret" & vbLf)
+        Dim Libera As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Libera.Start()
+        Dim Porta As Integer = CType(Libera.LocalEndpoint, Net.IPEndPoint).Port
+        Libera.Stop()
+        Dim Stub As New Threading.Thread(Sub() PortalStub.PortalStub.Main({"http://127.0.0.1:" & Porta & "/", DatiStub}))
+        Stub.IsBackground = True
+        Stub.Start()
+        Portale = "http://127.0.0.1:" & Porta & "/zportal"
+        Servizio = New ZPORTAL
+        Threading.Thread.Sleep(500)
+    End Sub
+
+    ' Writes Z-GATE.ini with GLOBAL, group GRP1 (mode, extra keys) and terminal AA:01 (folder T1), in a
+    ' new folder; Array_GRP(1) is then filled by the program's Popola_Elementi_Thread_WS.
+    Public Shared Function Gruppo(ByVal Modo As String, Optional ByVal Extra As String = "", Optional ByVal Terminale As String = "") As String
+        Dim Uid As String = "U" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim Base As String = Path.Combine(Radice, Uid) & "/"
+        Directory.CreateDirectory(Base & "T1/LOG")
+        File.WriteAllText(INI, String.Join(vbCrLf, {"[GLOBAL]", "UID=" & Uid, "LOG_LEVEL=1", "Z-PORTAL_URL=" & Portale, "Z-PORTAL_USER=demo",
+            "Z-PORTAL_AMBIENTE=ENV", "Z-PORTAL_IMP=IMP", "Z-PORTAL_KEEP_ALIVE=1", "Z-PORTAL_TIME=1", "OUTPUT_PATH=" & Base,
+            "OUTPUT_ALARM=ALARMS.TXT", "OUTPUT_CAUS=REASONS.TXT", "", "[GRP1]", "GROUP_NR=1", "GROUP_PATH=" & Base & "GRP1/",
+            "Z-PORTAL_ENABLED=Y", "Z-PORTAL_MODE=" & Modo, "Z-PORTAL_PWD=secret", "Z-PORTAL_FILENAME=TIMB.TXT", Extra, "",
+            "[AA:01]", "GROUP=GRP1", "TERM_NR=0001", "NAME=Entrance", "FOLDER=T1", "WHITE_LIST=N", "USERS_PORTAL=Y", Terminale}))
+        ZPORTAL.Array_GRP = New ZPORTAL.GRUPPI(1) {}
+        ZPORTAL.Array_GRP(1).Nome_GRP = "GRP1"
+        ZPORTAL.Array_GRP(1).Abilitazione = Modo
+        Support.Popola_Elementi_Thread_WS(1)
+        Return Base
+    End Function
+
+    ' The stand-in's folder for the group written by Gruppo.
+    Public Shared Function Stub_Gruppo() As String
+        Return Path.Combine(DatiStub, ZPORTAL.Array_GRP(1).ID_Group.Replace("|", "_"))
+    End Function
+
+    Public Shared Function Chiama(ByVal Nome As String, ByVal ParamArray Argomenti() As Object) As Object
+        Return GetType(ZPORTAL).GetMethod(Nome, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Servizio, Argomenti)
+    End Function
+
+    Public Shared Function Attendi(ByVal Condizione As Func(Of Boolean)) As Boolean
+        For i = 1 To 100
+            If Condizione() Then Return True
+            Threading.Thread.Sleep(200)
+        Next
+        Return False
+    End Function
+
+    Public Shared Function Leggi(ByVal Percorso As String) As String
+        Return If(File.Exists(Percorso), File.ReadAllText(Percorso), "")
+    End Function
+End Class
