@@ -32,8 +32,8 @@ Public Class Ambiente
         Dim Base As String = Path.Combine(Radice, Uid) & "/"
         Directory.CreateDirectory(Base & "T1/LOG")
         File.WriteAllText(INI, String.Join(vbCrLf, {"[GLOBAL]", "UID=" & Uid, "LOG_LEVEL=1", "Z-PORTAL_URL=" & Portale, "Z-PORTAL_USER=demo",
-            "Z-PORTAL_AMBIENTE=ENV", "Z-PORTAL_IMP=IMP", "Z-PORTAL_KEEP_ALIVE=1", "Z-PORTAL_TIME=1", "OUTPUT_PATH=" & Base,
-            "OUTPUT_ALARM=ALARMS.TXT", "OUTPUT_CAUS=REASONS.TXT", "", "[GRP1]", "GROUP_NR=1", "GROUP_PATH=" & Base & "GRP1/",
+            "Z-PORTAL_AMBIENTE=ENV", "Z-PORTAL_IMP=IMP", "Z-PORTAL_KEEP_ALIVE=1", "Z-PORTAL_TIME=1",
+            "OUTPUT_ALARM=ALARMS.TXT", "OUTPUT_CAUS=REASONS.TXT", "", "[GRP1]", "GROUP_NR=1", "GROUP_PATH=" & Base & "GRP1/", "OUTPUT_PATH=" & Base,
             "Z-PORTAL_ENABLED=Y", "Z-PORTAL_MODE=" & Modo, "Z-PORTAL_PWD=secret", "Z-PORTAL_FILENAME=TIMB.TXT", Extra, "",
             "[AA:01]", "GROUP=GRP1", "TERM_NR=0001", "NAME=Entrance", "FOLDER=T1", "WHITE_LIST=N", "USERS_PORTAL=Y", Terminale}))
         ZPORTAL.Array_GRP = New ZPORTAL.GRUPPI(1) {}
