@@ -32,7 +32,11 @@ Public Class SendFileTests
     End Sub
 
     ' Mode D: a database for the SQLite stand-in of SqlClient, made from stubs/sqlclient/schema.sql.
-    Private Function Database(ByVal Base As String, ByVal Applicativo As String) As SqliteConnection
+    Private Base As String
+
+    Private Function Database(ByVal Applicativo As String) As SqliteConnection
+        Base = Path.Combine(Ambiente.Radice, Guid.NewGuid().ToString("N")) & "/"
+        Directory.CreateDirectory(Base)
         File.WriteAllText(Path.Combine(Ambiente.Cartella_Programma, "format.dat"), "PTMFMT".PadRight(42) & "%4t%10n%2g%2m%2a%2H%2M%v".PadRight(65) & "E   U  " & vbCrLf)
         Ambiente.Gruppo("D", "Z-PORTAL_DB_APPL=" & Applicativo & vbCrLf & "Z-PORTAL_DB_INSTANCE=" & Base & "punches.db" & vbCrLf & "FMT_OUTPUT_TMB_PORTAL=PTMFMT")
         ZPORTAL.Array_GRP(1).Thread = True
@@ -58,9 +62,7 @@ Public Class SendFileTests
 
     <Test>
     Public Sub PTM_punches_land_by_badge_and_unknown_or_repeated_ones_wait()
-        Dim Base As String = Path.Combine(Ambiente.Radice, Guid.NewGuid().ToString("N")) & "/"
-        Directory.CreateDirectory(Base)
-        Dim Db As SqliteConnection = Database(Base, "PTM")
+        Dim Db As SqliteConnection = Database("PTM")
         Righe(Db, "INSERT INTO Anagrafica_Dipendente VALUES (7, '0000012345', '')")
         File.WriteAllText(ZPORTAL.Array_GRP(1).Path & "TIMB.TXT", "000100000123452512260800E" & vbCrLf & "000100000999992512260815U" & vbCrLf & "000100000123452512260800E" & vbCrLf)
         Call New SendFile(1, "D", True).Send_File()
@@ -70,9 +72,7 @@ Public Class SendFileTests
 
     <Test>
     Public Sub SAVI_punches_land_in_TTMI()
-        Dim Base As String = Path.Combine(Ambiente.Radice, Guid.NewGuid().ToString("N")) & "/"
-        Directory.CreateDirectory(Base)
-        Dim Db As SqliteConnection = Database(Base, "SAVI")
+        Dim Db As SqliteConnection = Database("SAVI")
         Righe(Db, "INSERT INTO NBADGE VALUES ('0000012345     ', '42', '3', 20200101, 20991231)")
         File.WriteAllText(ZPORTAL.Array_GRP(1).Path & "TIMB.TXT", "000100000123452512260800E" & vbCrLf)
         Call New SendFile(1, "D", True).Send_File()
@@ -81,9 +81,7 @@ Public Class SendFileTests
 
     <Test>
     Public Sub ALTRO_lines_follow_the_tracks_of_DB_dat_with_a_counter()
-        Dim Base As String = Path.Combine(Ambiente.Radice, Guid.NewGuid().ToString("N")) & "/"
-        Directory.CreateDirectory(Base)
-        Dim Db As SqliteConnection = Database(Base, "ALTRO")
+        Dim Db As SqliteConnection = Database("ALTRO")
         Righe(Db, "CREATE TABLE PUNCHES (ID INTEGER, LINE TEXT)")
         File.WriteAllText(Path.Combine(Ambiente.Cartella_Programma, "DB.dat"), String.Join(vbCrLf, {"[Track1]", "ISTANZA=" & Base & "punches.db", "DB=X",
             "USER=u", "PWD=" & Support.Tw_EnCode("p"), "TABELLA=PUNCHES", "INSERT_SQL=INSERT INTO PUNCHES (ID, LINE) VALUES ("}))
