@@ -155,7 +155,9 @@ Public Class Receive_File
                             ElseIf evento = anagrafiche1 Or evento = anagrafiche2 Then
                                 ' subjectschanged serves the terminals without white list, whitelistchanged those with it.
                                 Dim W_List As String = IIf(evento = anagrafiche2, "Y", "N")
-                                eseguito = Chiamata_WS(False, IIf(W_List = "Y", "WL_SUBJECTS", "SUBJECTS"), IIf(W_List = "Y", 8, 6), terminale) AndAlso Chiamata_WS(False, IIf(W_List = "Y", "WL_BADGES", "BADGES"), IIf(W_List = "Y", 9, 7), terminale)
+                                Dim Tabella As String = IIf(W_List = "Y", "WL_", "")
+                                Dim Tipo As Integer = IIf(W_List = "Y", 8, 6)
+                                eseguito = Chiamata_WS(False, Tabella & "SUBJECTS", Tipo, terminale) AndAlso Chiamata_WS(False, Tabella & "BADGES", Tipo + 1, terminale)
                                 If eseguito And Cerca_Parametro_Terminali(W_List, "Y") Then Crea_File_Anagrafiche(W_List, "Y", terminale)
                             ElseIf evento = Get_Conf_GAW Then
                                 eseguito = Chiamata_WS(False, "", 98, terminale, id_comando)
@@ -165,8 +167,7 @@ Public Class Receive_File
                             ElseIf evento = Delete_GROUP Then
                                 eseguito = Chiamata_WS(False, "", 99, terminale, Delete_GROUP)
                             ElseIf evento = Riscarica_GAW Then
-                                Dim Invio As New SendFile(index, "A", True, terminale)
-                                Invio.Send_File()
+                                Call New SendFile(index, "A", True, terminale).Send_File()
                                 eseguito = True
                             ElseIf evento = Stato_Terminali_GAW Then
                                 eseguito = Chiamata_WS(False, "", 99, terminale)
