@@ -37,7 +37,7 @@ Public Class SendFile
                                 For Each strFiles As FileInfo In scarichi
                                     WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP & " - File found: " & strFiles.FullName, ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 1)
                                     Dim str As String = File.ReadAllText(strFiles.FullName)
-                                    Invio_File(strFiles.FullName, str)
+                                    Invio_File(ZPORTAL.Array_GRP(index).Path & "ERR\" & strFiles.Name, str)
                                 Next
 
                             End If

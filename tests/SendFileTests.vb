@@ -1,7 +1,7 @@
 Imports Microsoft.Data.Sqlite
 
 Public Class SendFileTests
-    <Test>
+    <Test, Timeout(60000)>
     Public Sub Punches_go_to_the_portal_in_pieces_and_refused_ones_to_ERR()
         Dim Base As String = Ambiente.Gruppo("W")
         ZPORTAL.MAX_LINES_ZP = "2"
@@ -17,6 +17,8 @@ Public Class SendFileTests
         File.WriteAllText(Base & "GRP1/TIMB.TXT", Marca & " 4" & vbCrLf)
         Call New SendFile(1, "W", True).Send_File()
         Assert.That(Directory.GetFiles(Base & "GRP1/ERR").Length, [Is].EqualTo(1))
+        Call New SendFile(1, "W", True).Send_File()
+        Assert.That(Directory.GetFiles(Base & "GRP1/ERR").Select(Function(f) File.ReadAllText(f)), [Is].EqualTo({Marca & " 4" & vbCrLf}))
         ZPORTAL.MAX_LINES_ZP = "400"
     End Sub
 
