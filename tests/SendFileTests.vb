@@ -86,10 +86,11 @@ Public Class SendFileTests
         Dim Db As SqliteConnection = Database("ALTRO")
         Righe(Db, "CREATE TABLE PUNCHES (ID INTEGER, LINE TEXT)")
         File.WriteAllText(Path.Combine(Ambiente.Cartella_Programma, "DB.dat"), String.Join(vbCrLf, {"[Track1]", "ISTANZA=" & Base & "punches.db", "DB=X",
-            "USER=u", "PWD=" & Support.Tw_EnCode("p"), "TABELLA=PUNCHES", "INSERT_SQL=INSERT INTO PUNCHES (ID, LINE) VALUES ("}))
+            "USER=u", "PWD=" & Support.Tw_EnCode("p"), "TABELLA=PUNCHES", "INSERT_SQL=INSERT INTO PUNCHES (ID, LINE) VALUES (",
+            "[Track2]", "ISTANZA=" & Base & "punches.db", "DB=X", "USER=u", "TABELLA=PUNCHES", "INSERT_SQL=INSERT INTO PUNCHES (ID, LINE) VALUES ("}))
         ZPORTAL.TRACCIATI = New ZPORTAL.Tracciati_DB(0) {}
-        File.WriteAllText(ZPORTAL.Array_GRP(1).Path & "TIMB.TXT", "TRACK1!|ID|,'a'" & vbCrLf & "OTHER!|ID|,'x'" & vbCrLf & "TRACK1!|ID|,'b'" & vbCrLf)
+        File.WriteAllText(ZPORTAL.Array_GRP(1).Path & "TIMB.TXT", "TRACK1!|ID|,'a'" & vbCrLf & "OTHER!|ID|,'x'" & vbCrLf & "TRACK1!|ID|,'b'" & vbCrLf & "TRACK2!|ID|,'c'" & vbCrLf)
         Call New SendFile(1, "D", True).Send_File()
-        Assert.That(Righe(Db, "SELECT * FROM PUNCHES"), [Is].EqualTo({"1|a", "2|b"}))
+        Assert.That(Righe(Db, "SELECT * FROM PUNCHES"), [Is].EqualTo({"1|a", "2|b", "3|c"}))
     End Sub
 End Class

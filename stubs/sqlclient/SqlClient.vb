@@ -13,7 +13,7 @@ Namespace Global.System.Data.SqlClient
             Dim Builder As New Global.System.Data.Common.DbConnectionStringBuilder
             Builder.ConnectionString = connectionString
             File_DB = Builder("Data Source")
-            Connessione = New Microsoft.Data.Sqlite.SqliteConnection("Data Source=" & File_DB & ";Mode=ReadWrite")
+            Connessione = New Microsoft.Data.Sqlite.SqliteConnection("Data Source=" & File_DB & ";Mode=ReadWrite;Pooling=False")
         End Sub
 
         Public Sub Open()
