@@ -355,7 +355,7 @@ Public Class SendFile
             Dim OraStr As String ' .= hh:mm= H:M
             Dim Terminale As String 'Terminale = t / i
 
-            Dim dataIN() As String = FILE_DA_INVIARE.Split(vbLf)
+            Dim dataIN() As String = FILE_DA_INVIARE.Replace(vbCr, "").Split(vbLf)
             Dim DB_dat As String = IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\DB.dat"
 
             Dim Sqlstr As String

@@ -76,9 +76,10 @@ Public Class SendFileTests
     Public Sub SAVI_punches_land_in_TTMI()
         Dim Db As SqliteConnection = Database("SAVI")
         Righe(Db, "INSERT INTO NBADGE VALUES ('0000012345     ', '42', '3', 20200101, 20991231)")
-        File.WriteAllText(ZPORTAL.Array_GRP(1).Path & "TIMB.TXT", "000100000123452512260800E" & vbCrLf)
+        File.WriteAllText(ZPORTAL.Array_GRP(1).Path & "TIMB.TXT", "000100000123452512260800E" & vbCrLf & "000100000123452512261230UM" & vbCrLf)
         Call New SendFile(1, "D", True).Send_File()
-        Assert.That(Righe(Db, "SELECT TTMI_DATA, TTMI_TIME, TTMI_E_U, TTMI_SOC_ORIG, TTMI_CODPERS FROM TTMI"), [Is].EqualTo({"261225|080000|1|000003|0000042"}))
+        Assert.That(Righe(Db, "SELECT TTMI_DATA, TTMI_TIME, TTMI_E_U, TTMI_SOC_ORIG, TTMI_CODPERS, TTMI_TIPOREC1, TTMI_TIPOREC2, substr(TTMI_KEY, -2) FROM TTMI"),
+                    [Is].EqualTo({"261225|080000|1|000003|0000042|0|9|09", "261225|123000|2|000003|0000042|1|3|13"}))
     End Sub
 
     <Test>
