@@ -11,6 +11,7 @@ Public Class ZPORTAL
     Public Shared LastWriteTimeDbDAT As String = ""
     Public Shared Thread_FUSO As Boolean
     Private Thread_URL_GAW As New Dictionary(Of Integer, System.Threading.Thread)
+    Private Fermato As Boolean
 
     Public Structure GRUPPI
         Public Abilitazione As String
@@ -100,6 +101,9 @@ Public Class ZPORTAL
 
     End Sub
     Protected Overrides Sub OnStop()
+        SyncLock Me
+            Fermato = True
+        End SyncLock
         Thread_FUSO = False
         If Not Array_GRP Is Nothing Then
             For index = 0 To Array_GRP.Count - 1
@@ -132,12 +136,13 @@ Public Class ZPORTAL
         WriteToEventLog("Stopped...", "", 0)
     End Sub
 
-    ' Ciclo principale: ogni 15 secondi rilegge Z-GATE.ini, configura i gruppi e avvia una sola volta i loro thread.
+    ' Ciclo principale: ogni 15 secondi rilegge Z-GATE.ini, configura i gruppi e avvia una sola volta i loro thread (nessuno dopo OnStop).
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
         Dim Sezioni() As String
         Dim Elenco As String = ""
         Dim i, j As Integer
         sender.Enabled = False
+        If Fermato Then Return
         Try
             LOG_LEVEL = GetINIString("LOG_LEVEL", "0", "GLOBAL")
             SSL_DISABLED = GetINIString("SSL_DISABLED", "N", "GLOBAL")
@@ -230,13 +235,16 @@ Public Class ZPORTAL
         Catch ex As Exception
             WriteToEventLog("Timer1_Tick - " & ex.Message, "", 0)
         Finally
-            sender.Enabled = True
+            sender.Enabled = Not Fermato
         End Try
     End Sub
     Private Function Avvia_Thread(ByVal Lavoro As System.Threading.ThreadStart, ByVal index As Integer, ByVal Nome As String) As System.Threading.Thread
         Dim T As New System.Threading.Thread(Lavoro)
         T.IsBackground = True
-        T.Start()
+        SyncLock Me
+            If Fermato Then Return T
+            T.Start()
+        End SyncLock
         WriteToEventLog(Array_GRP(index).Nome_GRP & " - AVVIATO " & Nome, "", 1)
         Return T
     End Function

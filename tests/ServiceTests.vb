@@ -23,10 +23,16 @@ Public Class ServiceTests
         File.WriteAllText(Base & "GRP1/Lock.lck", "")
         ZPORTAL.Array_GRP(1).Thread_Rec = True
         ZPORTAL.Array_GRP(1).Thread_GAW = True
-        Call New Servizio_Di_Prova().Ferma()
+        Dim Servizio As New Servizio_Di_Prova()
+        Servizio.Ferma()
         Assert.That(File.Exists(Base & "GRP1/LOG/StopPortal.txt"))
         Assert.That(File.Exists(Base & "GRP1/Lock.lck"), [Is].False)
         Assert.That(ZPORTAL.Array_GRP(1).Thread_Rec Or ZPORTAL.Array_GRP(1).Thread_GAW, [Is].False)
+
+        ' A tick after the stop starts no worker and leaves its timer off.
+        Dim Timer As New Timers.Timer
+        GetType(ZPORTAL).GetMethod("Timer1_Tick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Servizio, {Timer, Nothing})
+        Assert.That(ZPORTAL.Array_GRP(1).Thread Or ZPORTAL.Array_GRP(1).Thread_Rec Or ZPORTAL.Thread_FUSO Or Timer.Enabled, [Is].False)
     End Sub
 
     <Test>
