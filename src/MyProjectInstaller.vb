@@ -20,13 +20,13 @@ Public Class MyProjectInstaller
     Public Sub New()
         Dim aa_serviceName As String = ""
         ' The service name is the full text of InstallZP.txt next to the assembly, or else
-        ' "Z-PORTAL ON PORT " followed by the text of porta.txt. The text is used without
-        ' trimming, so a trailing line break ends up in the name.
+        ' "Z-PORTAL ON PORT " followed by the text of porta.txt, without leading or trailing
+        ' blanks and line breaks.
         If File.Exists(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location()) & "\InstallZP.txt") = True Then
-            aa_serviceName = File.ReadAllText(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location()) & "\InstallZP.txt")
+            aa_serviceName = File.ReadAllText(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location()) & "\InstallZP.txt").Trim
         Else
             If File.Exists(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location()) & "\porta.txt") = True Then
-                aa_serviceName = "Z-PORTAL ON PORT " & File.ReadAllText(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location()) & "\porta.txt")
+                aa_serviceName = "Z-PORTAL ON PORT " & File.ReadAllText(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location()) & "\porta.txt").Trim
             End If
         End If
 

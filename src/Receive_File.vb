@@ -280,10 +280,9 @@ Public Class Receive_File
                     Format(My.Application.Info.Version.Minor, "00") & "." & Format(My.Application.Info.Version.Build, "00") & " " & par
                 Support.WriteToEventLog(Array_GRP(index).Nome_GRP & " - " & "INVIATO KEEP_ALIVE:" & IIf(par.Trim <> "", par, "") & IIf(inviati.Trim <> "", " - ACK: " & inviati, ""), Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
                 ' ServicePointManager's callback is process-wide, so it is set only around this
-                ' call and reset to Nothing straight after. The lambda accepts a certificate only
-                ' when there are no policy errors.
+                ' call and reset to Nothing straight after. The lambda accepts every certificate.
                 If SSL_DISABLED = "Y" Then
-                    ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As X509Certificate, chain As X509Chain, sslerror As SslPolicyErrors) sslerror = SslPolicyErrors.None
+                    ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As X509Certificate, chain As X509Chain, sslerror As SslPolicyErrors) True
                 End If
                 keepAliveResult = wsKeep.usws_fwbkeepalive_Run(Array_GRP(index).UserName, Array_GRP(index).Password, Array_GRP(index).codiceAmbiente, Array_GRP(index).ID_Group, Array_GRP(index).codiceImpianto, par, inviati)
                 If SSL_DISABLED = "Y" Then
@@ -377,8 +376,8 @@ Public Class Receive_File
 
                 paramBf.Append("<SOAP-ENV:Body>")
                 paramBf.Append("<gaws_fregisterterminal_Run xmlns=""http://gaws_fregisterterminal.ws.localhost/"">")
-                paramBf.Append("<m_UserName>" & Array_GRP(index).UserName & "</m_UserName>")
-                paramBf.Append("<m_Password>" & Array_GRP(index).Password & "</m_Password>")
+                paramBf.Append("<m_UserName>" & System.Security.SecurityElement.Escape(Array_GRP(index).UserName) & "</m_UserName>")
+                paramBf.Append("<m_Password>" & System.Security.SecurityElement.Escape(Array_GRP(index).Password) & "</m_Password>")
                 paramBf.Append("<m_Company>" & Array_GRP(index).codiceAmbiente & "</m_Company>")
                 paramBf.Append("<pANMACTER>" & Array_GRP(index).ID_Group & "</pANMACTER>")
                 paramBf.Append("<pIDSYSTEM>" & Array_GRP(index).codiceImpianto & "</pIDSYSTEM>")

@@ -44,14 +44,14 @@ Public Class RegisterGAW
                     Next
                 End If
 
-                support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - INVIATO RICHIESTA REGISTRAZIONE TERMINALI GAW: " + ZPORTAL.Array_GRP(index).ID_Group + " TERMINALI: " + Term_List.Replace(Chr(13) + Chr(10), "-"), ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 1)
+                support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - INVIATO RICHIESTA REGISTRAZIONE TERMINALI GAW: " + ZPORTAL.Array_GRP(index).ID_Group + " TERMINALI: " + Term_List.Replace(Chr(10), "-"), ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 1)
 
                 sSoap = "<?xml version=""1.0"" encoding=""utf-8""?> "
                 sSoap += "<SOAP-ENV:Envelope xmlns:SOAP-ENV=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"">"
                 sSoap += "<SOAP-ENV:Body>"
                 sSoap += "<gaws_fregisterterminal_Run xmlns=""http://gaws_fregisterterminal.ws.localhost/"">"
-                sSoap += "<m_UserName>" + ZPORTAL.Array_GRP(index).UserName + "</m_UserName>"
-                sSoap += "<m_Password>" + ZPORTAL.Array_GRP(index).Password + "</m_Password>"
+                sSoap += "<m_UserName>" + System.Security.SecurityElement.Escape(ZPORTAL.Array_GRP(index).UserName) + "</m_UserName>"
+                sSoap += "<m_Password>" + System.Security.SecurityElement.Escape(ZPORTAL.Array_GRP(index).Password) + "</m_Password>"
                 sSoap += "<m_Company>" + ZPORTAL.Array_GRP(index).codiceAmbiente + "</m_Company>"
                 sSoap += "<pANMACTER>" + ZPORTAL.Array_GRP(index).ID_Group + "</pANMACTER>"
                 sSoap += "<pIDSYSTEM>" + ZPORTAL.Array_GRP(index).codiceImpianto + "</pIDSYSTEM>"

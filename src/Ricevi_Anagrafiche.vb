@@ -38,9 +38,9 @@ Public Class Ricevi_Anagrafiche
                     End If
                 End If
 
-                ' The 30-minute sleep runs on every pass, even when the group is disabled, so the
-                ' conditions are re-checked about every half hour.
-                System.Threading.Thread.Sleep(1800000)
+                ' The sleep to the next hour or half hour runs on every pass, even when the group
+                ' is disabled, so the conditions are re-checked at each :00 and :30.
+                System.Threading.Thread.Sleep(1800000 - CInt(Now.TimeOfDay.TotalMilliseconds Mod 1800000))
             Catch ex As Exception
                 support.WriteToEventLog("Ricevi_Anagrafiche - " + ZPORTAL.Array_GRP(index).Nome_GRP + " - " + ex.Message, ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 0)
             End Try

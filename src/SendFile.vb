@@ -290,8 +290,8 @@ Public Class SendFile
             Dim xmlTosend As String = "<?xml version=""1.0"" encoding=""utf-8""?> "
             xmlTosend = xmlTosend & "<SOAP-ENV:Envelope xmlns:SOAP-ENV=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"">"
             xmlTosend = xmlTosend & "<SOAP-ENV:Body><usws_fwbterminals_Run xmlns=""http://usws_fwbterminals.ws.localhost/"">" &
-                                                                       "<m_UserName>" & ZPORTAL.Array_GRP(index).UserName & "</m_UserName>" & _
-                                                                       "<m_Password>" & ZPORTAL.Array_GRP(index).Password & "</m_Password>" & _
+                                                                       "<m_UserName>" & System.Security.SecurityElement.Escape(ZPORTAL.Array_GRP(index).UserName) & "</m_UserName>" & _
+                                                                       "<m_Password>" & System.Security.SecurityElement.Escape(ZPORTAL.Array_GRP(index).Password) & "</m_Password>" & _
                                                                        "<m_Company>" & ZPORTAL.Array_GRP(index).Company & "</m_Company>" & _
                                                                        "<codiceAmbiente>" & ZPORTAL.Array_GRP(index).codiceAmbiente & _
                                                                        "</codiceAmbiente><applicativo>" & ZPORTAL.Array_GRP(index).applicativo & _
@@ -806,8 +806,8 @@ Public Class SendFile
             Dim xmlTosend As String = "<?xml version=""1.0"" encoding=""utf-8""?> "
             xmlTosend = xmlTosend & "<SOAP-ENV:Envelope xmlns:SOAP-ENV=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"">"
             xmlTosend = xmlTosend & "<SOAP-ENV:Body><gaws_ftransbatch_Run xmlns=""http://gaws_ftransbatch.ws.localhost/"">" & _
-                                                                   "<m_UserName>" & ZPORTAL.Array_GRP(index).UserName & "</m_UserName>" & _
-                                                                   "<m_Password>" & ZPORTAL.Array_GRP(index).Password & "</m_Password>" & _
+                                                                   "<m_UserName>" & System.Security.SecurityElement.Escape(ZPORTAL.Array_GRP(index).UserName) & "</m_UserName>" & _
+                                                                   "<m_Password>" & System.Security.SecurityElement.Escape(ZPORTAL.Array_GRP(index).Password) & "</m_Password>" & _
                                                                    "<m_Company>" & ZPORTAL.Array_GRP(index).codiceAmbiente & _
                                                                    "</m_Company><pANMACTER>" & ZPORTAL.Array_GRP(index).ID_Group & _
                                                                    "</pANMACTER><pIDSYSTEM>" & ZPORTAL.Array_GRP(index).codiceImpianto & _

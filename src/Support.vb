@@ -354,7 +354,7 @@ Public Class Support
 
     End Sub
     Public Shared Function Invio_WS_CDATA(ByVal xml As String, ByVal index As Integer, url As String) As String
-        Dim asciiEncoding As System.Text.ASCIIEncoding
+        Dim utf8Encoding As System.Text.UTF8Encoding
         Dim requestByteStream As Byte()
         Dim requestStream As IO.Stream
         Dim response As System.Net.HttpWebResponse
@@ -367,8 +367,8 @@ Public Class Support
 
             Dim strSoapMsg As String = xml
             webRequest = System.Net.WebRequest.Create(url)
-            asciiEncoding = New System.Text.ASCIIEncoding
-            requestByteStream = asciiEncoding.GetBytes(xml)
+            utf8Encoding = New System.Text.UTF8Encoding
+            requestByteStream = utf8Encoding.GetBytes(xml)
             webRequest.AllowWriteStreamBuffering = False
             webRequest.Method = "POST"
             webRequest.ContentType = "text/xml; charset=UTF-8"
@@ -380,10 +380,10 @@ Public Class Support
                 proxyobject = New System.Net.WebProxy(Array_GRP(index).PROXY_Server, Array_GRP(index).PROXY_Port)
                 Dim proxycredential As System.Net.NetworkCredential
                 proxycredential = New System.Net.NetworkCredential(Array_GRP(index).PROXY_USER, Array_GRP(index).PROXY_PWD)
-                webRequest.Credentials = proxycredential
+                proxyobject.Credentials = proxycredential
                 webRequest.Proxy = proxyobject
             End If
-            If SSL_DISABLED = "Y" Then System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslerror As System.Net.Security.SslPolicyErrors) sslerror = System.Net.Security.SslPolicyErrors.None
+            If SSL_DISABLED = "Y" Then System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslerror As System.Net.Security.SslPolicyErrors) True
             requestStream = webRequest.GetRequestStream()
             requestStream.Write(requestByteStream, 0, requestByteStream.Length)
             requestStream.Close()
@@ -394,6 +394,8 @@ Public Class Support
             responseStream = response.GetResponseStream()
             responseStreamReader = New StreamReader(responseStream)
             responseContent = responseStreamReader.ReadToEnd()
+            responseStreamReader.Close()
+            response.Close()
             If SSL_DISABLED = "Y" Then System.Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
             Invio_WS_CDATA = responseContent
         Catch ex As System.Exception

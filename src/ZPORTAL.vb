@@ -462,7 +462,7 @@ Public Class ZPORTAL
 
             WriteToEventLog(Array_GRP(index).Nome_GRP & " - INVIATO RICHIESTA REGISTRAZIONE GRUPPO: " & Array_GRP(index).ID_Group, Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
             If SSL_DISABLED = "Y" Then
-                System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslerror As System.Net.Security.SslPolicyErrors) sslerror = System.Net.Security.SslPolicyErrors.None
+                System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslerror As System.Net.Security.SslPolicyErrors) True
             End If
             Strings = registerterminal.usws_fwbregisterterminal_Run(Array_GRP(index).UserName, Array_GRP(index).Password, Array_GRP(index).codiceAmbiente, Array_GRP(index).ID_Group, Array_GRP(index).codiceImpianto, "Z-GATE " & Array_GRP(index).Nome_GRP)
             If SSL_DISABLED = "Y" Then
@@ -476,7 +476,7 @@ Public Class ZPORTAL
             Else
                 WriteToEventLog(Array_GRP(index).Nome_GRP & " - INVIATO RICHIESTA REGISTRAZIONE GRUPPO: " & Array_GRP(index).ID_Group, Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
                 If SSL_DISABLED = "Y" Then
-                    System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslerror As System.Net.Security.SslPolicyErrors) sslerror = System.Net.Security.SslPolicyErrors.None
+                    System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslerror As System.Net.Security.SslPolicyErrors) True
                 End If
                 Strings = registerterminal.usws_fwbregisterterminal_Run(Array_GRP(index).UserName, Array_GRP(index).Password, Array_GRP(index).codiceAmbiente, Array_GRP(index).ID_Group, Array_GRP(index).codiceImpianto, "Z-GATE " & Array_GRP(index).Nome_GRP)
 
@@ -525,7 +525,7 @@ Public Class ZPORTAL
             End If
 
             If SSL_DISABLED = "Y" Then
-                System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslerror As System.Net.Security.SslPolicyErrors) sslerror = System.Net.Security.SslPolicyErrors.None
+                System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslerror As System.Net.Security.SslPolicyErrors) True
             End If
             Strings = getconf.gaws_fgetconf_Run(Array_GRP(index).UserName, Array_GRP(index).Password, Array_GRP(index).codiceAmbiente, Array_GRP(index).ID_Group, Array_GRP(index).codiceImpianto, Nr_Term, "1", "A")
             WriteToEventLog(Array_GRP(index).Nome_GRP & " - INVIATO RICHIESTA CONFIGURAZIONE TERMINALE: " & Array_GRP(index).ID_Group & " TERMINALE " & Nr_Term, Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)

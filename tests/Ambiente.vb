@@ -60,6 +60,45 @@ Public Class Ambiente
         Return False
     End Function
 
+    ' A small HTTP server on a free port of this machine that answers with the stand-in's Rispondi: over TLS
+    ' with the self-signed certificate selfsigned.pfx, or as a proxy that wants the credentials pu:pp.
+    Public Shared Function Server(ByVal TLS As Boolean) As Integer
+        Dim Ascolto As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Ascolto.Start()
+        Dim Servi = Sub(Flusso As Stream)
+                        If TLS Then
+                            Dim Ssl As New Net.Security.SslStream(Flusso)
+                            Ssl.AuthenticateAsServer(New Security.Cryptography.X509Certificates.X509Certificate2(Path.Combine(Cartella_Programma, "selfsigned.pfx"), "test"))
+                            Flusso = Ssl
+                        End If
+                        Dim Testa As String = ""
+                        Do Until Testa.EndsWith(vbCrLf & vbCrLf)
+                            Testa &= Chr(Flusso.ReadByte())
+                        Loop
+                        Dim Corpo(CInt(Text.RegularExpressions.Regex.Match(Testa, "Content-Length: (\d+)").Groups(1).Value) - 1) As Byte
+                        Dim Letti As Integer = 0
+                        Do While Letti < Corpo.Length
+                            Letti += Flusso.Read(Corpo, Letti, Corpo.Length - Letti)
+                        Loop
+                        Dim Risposta As Byte() = {}
+                        Dim Stato As String = "407 Proxy Authentication Required" & vbCrLf & "Proxy-Authenticate: Basic realm=""p"""
+                        If TLS OrElse Testa.Contains("Proxy-Authorization: Basic cHU6cHA=") Then
+                            Risposta = Text.Encoding.UTF8.GetBytes(PortalStub.PortalStub.Rispondi(Text.Encoding.UTF8.GetString(Corpo)))
+                            Stato = "200 OK" & vbCrLf & "Content-Type: text/xml; charset=utf-8"
+                        End If
+                        Dim Intestazione As Byte() = Text.Encoding.ASCII.GetBytes("HTTP/1.1 " & Stato & vbCrLf & "Content-Length: " & Risposta.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                        Flusso.Write(Intestazione.Concat(Risposta).ToArray(), 0, Intestazione.Length + Risposta.Length)
+                        Flusso.Close()
+                    End Sub
+        Threading.Tasks.Task.Run(Sub()
+                     Do
+                         Dim Cliente As Net.Sockets.TcpClient = Ascolto.AcceptTcpClient()
+                         Threading.Tasks.Task.Run(Sub() Servi(Cliente.GetStream()))
+                     Loop
+                 End Sub)
+        Return CType(Ascolto.LocalEndpoint, Net.IPEndPoint).Port
+    End Function
+
     Public Shared Function Leggi(ByVal Percorso As String) As String
         Return If(File.Exists(Percorso), File.ReadAllText(Percorso), "")
     End Function

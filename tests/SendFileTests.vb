@@ -26,11 +26,19 @@ Public Class SendFileTests
     Public Sub Access_transactions_of_one_terminal_go_to_GAW_and_the_rest_stays()
         Dim Base As String = Ambiente.Gruppo("A", "NO_GAW_URL=Y" & vbCrLf & "Z-PORTAL_GAW_URL=" & Ambiente.Portale & "/gaw")
         ZPORTAL.Array_GRP(1).Thread = True
-        File.WriteAllText(Base & "GRP1/TIMB.TXT", "0001 IN" & vbCrLf & "0002 OUT" & vbCrLf)
+        File.WriteAllText(Base & "GRP1/TIMB.TXT", "0001 IN JOSÉ" & vbCrLf & "0002 OUT" & vbCrLf)
         Call New SendFile(1, "A", True, "0001").Send_File()
         Dim Inviati() As String = Directory.GetFiles(Path.Combine(Ambiente.Stub_Gruppo(), "transactions"))
-        Assert.That(Inviati.Select(Function(f) File.ReadAllText(f).Trim), [Is].EqualTo({"0001 IN"}))
+        Assert.That(Inviati.Select(Function(f) File.ReadAllText(f).Trim), [Is].EqualTo({"0001 IN JOSÉ"}))
         Assert.That(File.ReadAllText(Base & "GRP1/TIMB.TXT"), [Is].EqualTo("0002 OUT" & vbCrLf))
+
+        ' Through a proxy that asks for the group's proxy user and password.
+        Base = Ambiente.Gruppo("A", String.Join(vbCrLf, {"NO_GAW_URL=Y", "Z-PORTAL_GAW_URL=http://portal.invalid/zportal/gaw", "Z-PORTAL_PROXY_ENABLED=Y",
+            "Z-PORTAL_PROXY_SERVER=127.0.0.1", "Z-PORTAL_PROXY_PORT=" & Ambiente.Server(False), "Z-PORTAL_PROXY_USER=pu", "Z-PORTAL_PROXY_PWD=" & Support.Tw_EnCode("pp")}))
+        ZPORTAL.Array_GRP(1).Thread = True
+        File.WriteAllText(Base & "GRP1/TIMB.TXT", "0001 OUT" & vbCrLf)
+        Call New SendFile(1, "A", True, "0001").Send_File()
+        Assert.That(Directory.GetFiles(Path.Combine(Ambiente.Stub_Gruppo(), "transactions")).Select(Function(f) File.ReadAllText(f).Trim), [Is].EqualTo({"0001 OUT"}))
     End Sub
 
     ' Mode D: a database for the SQLite stand-in of SqlClient, made from stubs/sqlclient/schema.sql.
