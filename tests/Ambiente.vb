@@ -99,6 +99,16 @@ Public Class Ambiente
         Return CType(Ascolto.LocalEndpoint, Net.IPEndPoint).Port
     End Function
 
+    ' Runs a worker on its own thread until Fatto holds (or 20 s), then ends its loop with Ferma.
+    Public Shared Function Lavora(ByVal Lavoro As Threading.ThreadStart, ByVal Fatto As Func(Of Boolean), ByVal Ferma As Action) As Boolean
+        Dim Filo As New Threading.Thread(Lavoro)
+        Filo.Start()
+        Dim Esito As Boolean = Ambiente.Attendi(Fatto)
+        Ferma()
+        Filo.Join()
+        Return Esito
+    End Function
+
     Public Shared Function Leggi(ByVal Percorso As String) As String
         Return If(File.Exists(Percorso), File.ReadAllText(Percorso), "")
     End Function

@@ -8,16 +8,6 @@ Public Class GawTests
         Assert.That(ZPORTAL.Array_GRP(1).GAW_Ottenuto_URL)
     End Sub
 
-    ' Runs a worker on its own thread until Fatto holds (or 20 s), then ends its loop with Ferma.
-    Private Function Lavora(ByVal Lavoro As Threading.ThreadStart, ByVal Fatto As Func(Of Boolean), ByVal Ferma As Action) As Boolean
-        Dim Filo As New Threading.Thread(Lavoro)
-        Filo.Start()
-        Dim Esito As Boolean = Ambiente.Attendi(Fatto)
-        Ferma()
-        Filo.Join()
-        Return Esito
-    End Function
-
     <Test>
     Public Sub Terminal_registration_on_GAW_turns_NEW_CONF_from_Y_to_R()
         Ambiente.Gruppo("A", "NO_GAW_URL=Y" & vbCrLf & "Z-PORTAL_GAW_URL=" & Ambiente.Portale & "/gaw", "NEW_CONF=Y" & vbCrLf & "IP_ADD=10.0.0.5" & vbCrLf & "TERM_TYPE=BATCH")
@@ -28,7 +18,7 @@ Public Class GawTests
         Ambiente.Chiama("Resetta_inviati", 1)
         ZPORTAL.FUSO = "+0100"
         ZPORTAL.Array_GRP(1).Thread_GAW = True
-        Assert.That(Lavora(AddressOf New RegisterGAW(1).Register, Function() Support.GetINIString("NEW_CONF", "", "AA:01") = "R", Sub() ZPORTAL.Array_GRP(1).Thread_GAW = False))
+        Assert.That(Ambiente.Lavora(AddressOf New RegisterGAW(1).Register, Function() Support.GetINIString("NEW_CONF", "", "AA:01") = "R", Sub() ZPORTAL.Array_GRP(1).Thread_GAW = False))
         Assert.That(File.ReadAllText(Path.Combine(Ambiente.Stub_Gruppo(), "gaw_terminals.txt")), [Is].EqualTo("0001|AA:01|10.0.0.5|Entrance|OF|O|+0100"))
     End Sub
 
@@ -39,12 +29,12 @@ Public Class GawTests
         ZPORTAL.SSL_DISABLED = "Y"
         Try
             Assert.That(Ambiente.Chiama("Registra_Gruppo_Zportal", 1), [Is].EqualTo("Y"))
-            Assert.That(Lavora(AddressOf New GetURLGAW(1).GET_URL_GAW, Function() ZPORTAL.Array_GRP(1).GAW_URL = Tls & "/gaw/servlet/", Sub() ZPORTAL.Array_GRP(1).Abilitazione = "W"))
+            Assert.That(Ambiente.Lavora(AddressOf New GetURLGAW(1).GET_URL_GAW, Function() ZPORTAL.Array_GRP(1).GAW_URL = Tls & "/gaw/servlet/", Sub() ZPORTAL.Array_GRP(1).Abilitazione = "W"))
             Assert.That(Ambiente.Chiama("Richiedi_Configurazione_Terminale", 1, "0001"))
             Ambiente.Chiama("CheckOnline", 1, "AA:01")
             Ambiente.Chiama("Resetta_inviati", 1)
             ZPORTAL.Array_GRP(1).Thread_GAW = True
-            Assert.That(Lavora(AddressOf New RegisterGAW(1).Register, Function() File.Exists(Path.Combine(Ambiente.Stub_Gruppo(), "gaw_terminals.txt")), Sub() ZPORTAL.Array_GRP(1).Thread_GAW = False))
+            Assert.That(Ambiente.Lavora(AddressOf New RegisterGAW(1).Register, Function() File.Exists(Path.Combine(Ambiente.Stub_Gruppo(), "gaw_terminals.txt")), Sub() ZPORTAL.Array_GRP(1).Thread_GAW = False))
         Finally
             ZPORTAL.SSL_DISABLED = "N"
         End Try

@@ -2,12 +2,7 @@ Public Class ReceiveTests
     ' Runs the group's Receive loop until Fatto holds (or 20 s), then stops it.
     Private Function Ricevi(ByVal Fatto As Func(Of Boolean)) As Boolean
         ZPORTAL.Array_GRP(1).Thread_Rec = True
-        Dim Lavoro As New Threading.Thread(AddressOf New Receive_File(1).Receive)
-        Lavoro.Start()
-        Dim Esito As Boolean = Ambiente.Attendi(Fatto)
-        ZPORTAL.Array_GRP(1).Thread_Rec = False
-        Lavoro.Join()
-        Return Esito
+        Return Ambiente.Lavora(AddressOf New Receive_File(1).Receive, Fatto, Sub() ZPORTAL.Array_GRP(1).Thread_Rec = False)
     End Function
 
     Private Sub Accoda(ByVal ParamArray Comandi() As String)
