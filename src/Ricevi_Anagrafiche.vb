@@ -7,7 +7,7 @@ Public Class Ricevi_Anagrafiche
     ''' Runs while Thread_Ricevi_Anag is set, and acts only when Ric_Anag is "Y" and Abilitazione is
     ''' "W".
     ''' </summary>
-    Public Sub d()
+    Public Sub Ricevi()
         Dim strModulo As String
         Do While ZPORTAL.Array_GRP(index).Thread_Ricevi_Anag
             Try

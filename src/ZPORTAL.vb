@@ -208,7 +208,7 @@ Public Class ZPORTAL
                     End If
                     If Not Array_GRP(i).Thread_Ricevi_Anag Then
                         Array_GRP(i).Thread_Ricevi_Anag = True
-                        Avvia_Thread(AddressOf New Ricevi_Anagrafiche(i).d, i, "Ricevi_Anagrafiche")
+                        Avvia_Thread(AddressOf New Ricevi_Anagrafiche(i).Ricevi, i, "Ricevi_Anagrafiche")
                     End If
                     If Not Array_GRP(i).GAW_Ottenuto_URL AndAlso Not (Thread_URL_GAW.ContainsKey(i) AndAlso Thread_URL_GAW(i).IsAlive) Then
                         Thread_URL_GAW(i) = Avvia_Thread(AddressOf New GetURLGAW(i).GET_URL_GAW, i, "GET_URL_GAW")
