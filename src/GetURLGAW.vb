@@ -59,16 +59,16 @@ Public Class GetURLGAW
                     ' starting with "GAW" is used, and the second of its pipe-separated fields
                     ' holds the address.
                     aa_aziende = Codice_Attivazione.Split(vbLf)
-                    For abc1 As Integer = 0 To aa_aziende.Count - 1
-                        If Left(aa_aziende(abc1), 3) = "GAW" Then
+                    For i As Integer = 0 To aa_aziende.Count - 1
+                        If Left(aa_aziende(i), 3) = "GAW" Then
                             Dim aa_aziende_indirizzi() As String
-                            aa_aziende_indirizzi = aa_aziende(abc1).Split("|"c)
-                            For abc5 As Integer = 0 To aa_aziende_indirizzi.Count - 1
-                                If abc5 = 1 Then
+                            aa_aziende_indirizzi = aa_aziende(i).Split("|"c)
+                            For j As Integer = 0 To aa_aziende_indirizzi.Count - 1
+                                If j = 1 Then
                                     ' Removing "servlet/" from the service URL makes the portal
                                     ' base the root for resolving that field. A line with fewer
                                     ' than two fields leaves url_gaw empty.
-                                    url_gaw = GestioneURL.GetUri(ws_url.Replace("servlet/", ""), aa_aziende_indirizzi(abc5))
+                                    url_gaw = GestioneURL.GetUri(ws_url.Replace("servlet/", ""), aa_aziende_indirizzi(j))
                                     Exit For
                                 End If
                             Next
