@@ -53,7 +53,7 @@ Public Class SendFile
                                     Dim linee() As String = Leggi_TMB(strFiles.FullName)
                                     Dim data As String = ""
                                     Dim File_da_inviare As String = ""
-                                    Dim Mese As Integer = 1
+                                    Dim Contatore As Integer = 1
                                     Dim HHmmss As String = DateTime.Now().ToString("ddMMyyyyHHmmssfff")
                                     If Not linee Is Nothing Then
                                         For t = 0 To linee.Count - 1
@@ -68,8 +68,8 @@ Public Class SendFile
                                             End If
                                         Next
                                         If File_da_inviare <> "" Then
-                                            File.WriteAllText(ZPORTAL.Array_GRP(index).Path & "SENT\" & HHmmss & "." & Right("000" & Mese, 3) & "." & ZPORTAL.Array_GRP(index).nomeFile, File_da_inviare)
-                                            Invio_File(ZPORTAL.Array_GRP(index).Path & "SENT\" & HHmmss & "." & Right("000" & Mese, 3) & "." & ZPORTAL.Array_GRP(index).nomeFile, File_da_inviare)
+                                            File.WriteAllText(ZPORTAL.Array_GRP(index).Path & "SENT\" & HHmmss & "." & Right("000" & Contatore, 3) & "." & ZPORTAL.Array_GRP(index).nomeFile, File_da_inviare)
+                                            Invio_File(ZPORTAL.Array_GRP(index).Path & "SENT\" & HHmmss & "." & Right("000" & Contatore, 3) & "." & ZPORTAL.Array_GRP(index).nomeFile, File_da_inviare)
                                         End If
                                         If data <> "" Then
                                             File.WriteAllText(strFiles.FullName, data)
@@ -204,14 +204,14 @@ Public Class SendFile
     ''' </summary>
     ''' <param name="File_Da_Inviare">File da inviare al WS</param>
     ''' <param name="hhmmss">Ultimo aggiornamento hhMMss</param>
-    ''' <param name="xz">numero da cui parte il filename</param>
+    ''' <param name="Contatore">numero da cui parte il filename</param>
     ''' <param name="File_Rimanente">File rimanente</param>
     ''' <remarks></remarks>
-    Private Sub Prepara_Invio_File(ByVal File_Da_Inviare As String, ByVal hhmmss As String, ByVal xz As Integer, ByVal File_Rimanente As String)
+    Private Sub Prepara_Invio_File(ByVal File_Da_Inviare As String, ByVal hhmmss As String, ByVal Contatore As Integer, ByVal File_Rimanente As String)
         Try
             If File_Da_Inviare <> "" Then
-                File.WriteAllText(ZPORTAL.Array_GRP(index).Path & "SENT\" & hhmmss & "." & Right("000" & xz, 3) & "." & ZPORTAL.Array_GRP(index).nomeFile, File_Da_Inviare)
-                Invio_File(ZPORTAL.Array_GRP(index).Path & "SENT\" & hhmmss & "." & Right("000" & xz, 3) & "." & ZPORTAL.Array_GRP(index).nomeFile, File_Da_Inviare)
+                File.WriteAllText(ZPORTAL.Array_GRP(index).Path & "SENT\" & hhmmss & "." & Right("000" & Contatore, 3) & "." & ZPORTAL.Array_GRP(index).nomeFile, File_Da_Inviare)
+                Invio_File(ZPORTAL.Array_GRP(index).Path & "SENT\" & hhmmss & "." & Right("000" & Contatore, 3) & "." & ZPORTAL.Array_GRP(index).nomeFile, File_Da_Inviare)
             End If
             If File_Rimanente <> "" Then
                 File.WriteAllText(ZPORTAL.Array_GRP(index).Path & ZPORTAL.Array_GRP(index).nomeFile, File_Rimanente)
