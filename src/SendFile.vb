@@ -350,8 +350,8 @@ Public Class SendFile
         Try
             Dim Data As String
             Dim id As String
-            Dim ver As String '.= c
-            Dim causal As String 'Verso Timbratura = v 
+            Dim causale As String '.= c
+            Dim verso As String 'Verso Timbratura = v 
             Dim OraStr As String ' .= hh:mm= H:M
             Dim Terminale As String 'Terminale = t / i
 
@@ -488,10 +488,10 @@ Public Class SendFile
                         Terminale = Trim(Mid(dataIn(j), InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "i"), InStrRev(ZPORTAL.Array_GRP(index).DB_Tracciato, "i") - InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "i") + 1))
                     End If
                     If InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "c") > 0 Then
-                        ver = Trim(Mid(dataIn(j), InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "c"), InStrRev(ZPORTAL.Array_GRP(index).DB_Tracciato, "c") - InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "c") + 1))
+                        causale = Trim(Mid(dataIn(j), InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "c"), InStrRev(ZPORTAL.Array_GRP(index).DB_Tracciato, "c") - InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "c") + 1))
                     End If
                     If InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "v") > 0 Then
-                        causal = Trim(Mid(dataIn(j), InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "v"), InStrRev(ZPORTAL.Array_GRP(index).DB_Tracciato, "v") - InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "v") + 1))
+                        verso = Trim(Mid(dataIn(j), InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "v"), InStrRev(ZPORTAL.Array_GRP(index).DB_Tracciato, "v") - InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "v") + 1))
                     End If
                     If InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "g") > 0 And InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "m") > 0 And InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "a") > 0 Then
                         Dim day As String = Trim(Mid(dataIn(j), InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "g"), InStrRev(ZPORTAL.Array_GRP(index).DB_Tracciato, "g") - InStr(ZPORTAL.Array_GRP(index).DB_Tracciato, "g") + 1))
@@ -538,7 +538,7 @@ Public Class SendFile
                             cmd_id.Parameters.AddWithValue("@data", data)
                             cmd_id.Parameters.AddWithValue("@ora", OraStr)
                             cmd_id.Parameters.AddWithValue("@terminale", Right(Terminale, 10))
-                            cmd_id.Parameters.AddWithValue("@causale", Right("0000" & ver, 4))
+                            cmd_id.Parameters.AddWithValue("@causale", Right("0000" & causale, 4))
                             Dim reader_id As SqlDataReader = cmd_id.ExecuteReader()
 
                             Dim id_dip As Integer = 0
@@ -558,21 +558,21 @@ Public Class SendFile
                                     id_timbr = cmd_id.ExecuteScalar()
                                     If id_timbr = 0 Then
                                         cmd_id.CommandText = "INSERT INTO [easy].[Timbrature] ([COD_DIPENDENTE],[POSIZIONE],[COD_TERMINALE],[DATA],[ORA],[VERSO],[CAUSALE]) " & _
-                                                                 "VALUES (" & id_dip & ",0,@terminale,@data,@ora," & IIf(causal = ZPORTAL.Array_GRP(index).DB_Entrata, -1, 0) & ",@causale" & ")"
+                                                                 "VALUES (" & id_dip & ",0,@terminale,@data,@ora," & IIf(verso = ZPORTAL.Array_GRP(index).DB_Entrata, -1, 0) & ",@causale" & ")"
                                         cmd_id.ExecuteNonQuery()
                                     Else
                                         cmd_id.CommandText = "INSERT INTO [easy].[Timbrature_Appoggio] ([BADGE],[CODICE_TERMINALE],[DATA],[ORA],[VERSO],[CAUSALE],[STATO]) " & _
-                                                                 "VALUES (@badge,@terminale,@data,@ora," & IIf(causal = ZPORTAL.Array_GRP(index).DB_Entrata, -1, 0) & ",@causale,'" & "3022" & "')"
+                                                                 "VALUES (@badge,@terminale,@data,@ora," & IIf(verso = ZPORTAL.Array_GRP(index).DB_Entrata, -1, 0) & ",@causale,'" & "3022" & "')"
                                         cmd_id.ExecuteNonQuery()
                                     End If
                                 Else
                                     cmd_id.CommandText = "INSERT INTO [easy].[Timbrature_Appoggio] ([BADGE],[CODICE_TERMINALE],[DATA],[ORA],[VERSO],[CAUSALE],[STATO]) " & _
-                                                                 "VALUES (@badge,@terminale,@data,@ora," & IIf(causal = ZPORTAL.Array_GRP(index).DB_Entrata, -1, 0) & ",@causale,'" & "3022" & "')"
+                                                                 "VALUES (@badge,@terminale,@data,@ora," & IIf(verso = ZPORTAL.Array_GRP(index).DB_Entrata, -1, 0) & ",@causale,'" & "3022" & "')"
                                     cmd_id.ExecuteNonQuery()
                                 End If
                             Else
                                 cmd_id.CommandText = "INSERT INTO [easy].[Timbrature_Appoggio] ([BADGE],[CODICE_TERMINALE],[DATA],[ORA],[VERSO],[CAUSALE],[STATO]) " & _
-                                                                "VALUES (@badge,@terminale,@data,@ora," & IIf(causal = ZPORTAL.Array_GRP(index).DB_Entrata, -1, 0) & ",@causale,'" & "1000" & "')"
+                                                                "VALUES (@badge,@terminale,@data,@ora," & IIf(verso = ZPORTAL.Array_GRP(index).DB_Entrata, -1, 0) & ",@causale,'" & "1000" & "')"
                                 cmd_id.ExecuteNonQuery()
                             End If
                         Else
@@ -606,7 +606,7 @@ Public Class SendFile
                             cmd_id.Parameters.AddWithValue("@data", data)
                             cmd_id.Parameters.AddWithValue("@ora", OraStr)
                             cmd_id.Parameters.AddWithValue("@numor", Right("00000" & Terminale, 5))
-                            cmd_id.Parameters.AddWithValue("@extra", IIf(Right(ver, 2) = "00", "  ", Right(ver, 2)))
+                            cmd_id.Parameters.AddWithValue("@extra", IIf(Right(causale, 2) = "00", "  ", Right(causale, 2)))
                             cmd_id.Parameters.AddWithValue("@codpers", id_dip)
                             cmd_id.Parameters.AddWithValue("@socorig", id_soc)
                             id_timbr = cmd_id.ExecuteScalar()
@@ -618,7 +618,7 @@ Public Class SendFile
                                                             "[TTMI_PROV],[TTMI_MODIF_TIMBR],[TTMI_FITTIZIA],[TTMI_SHIFT_DATA],[TTMI_SHIFT_TIME]," & _
                                                             "[TTMI_TKEY],[TTMI_GHOST],[TTMI_SOC_ORIG],[TTMI_CODPERS],[TTMI_FILLER],[TTMI_SOGGETTO]) " & _
                                                 "VALUES (@key,' ',@soc,@anagr,@data,@ora,'" & IIf(Right(Trim(dataIn(j)), 1) = "M", "1", "0") & _
-                                                            "' , '" & IIf(Right(Trim(dataIn(j)), 1) = "M", "3", "9") & "','" & IIf(causal = ZPORTAL.Array_GRP(index).DB_Entrata, 1, 2) & "',@numor,0,0,@extra,'" & Space(4) & "','" & Space(6) & "','" & Space(1) & "',0,'" & Space(1) & "',0,'" & Space(1) & "','" & Space(3) & "','" & Space(4) & "','" & Space(1) & "','" & Space(6) & "','" & Space(4) & "','A','" & Space(1) & "',@codpers,@socorig,'" & Space(20) & "','" & Space(16) & "')"
+                                                            "' , '" & IIf(Right(Trim(dataIn(j)), 1) = "M", "3", "9") & "','" & IIf(verso = ZPORTAL.Array_GRP(index).DB_Entrata, 1, 2) & "',@numor,0,0,@extra,'" & Space(4) & "','" & Space(6) & "','" & Space(1) & "',0,'" & Space(1) & "',0,'" & Space(1) & "','" & Space(3) & "','" & Space(4) & "','" & Space(1) & "','" & Space(6) & "','" & Space(4) & "','A','" & Space(1) & "',@codpers,@socorig,'" & Space(20) & "','" & Space(16) & "')"
                                     cmd_id.ExecuteNonQuery()
                                 Else
                                     cmd_id.CommandText = "INSERT INTO [TTMI] ([TTMI_KEY],[TTMI_TIMBR],[TTMI_SOC],[TTMI_ANAGR],[TTMI_DATA],[TTMI_TIME],[TTMI_TIPOREC1]," & _
@@ -627,7 +627,7 @@ Public Class SendFile
                                                             "[TTMI_PROV],[TTMI_MODIF_TIMBR],[TTMI_FITTIZIA],[TTMI_SHIFT_DATA],[TTMI_SHIFT_TIME]," & _
                                                             "[TTMI_TKEY],[TTMI_GHOST],[TTMI_SOC_ORIG],[TTMI_CODPERS],[TTMI_FILLER],[TTMI_SOGGETTO]) " & _
                                                 "VALUES (@key,' ',@soc,@anagr,@data,@ora,'" & IIf(Right(Trim(dataIn(j)), 1) = "M", "1", "0") & _
-                                                            "' , '" & IIf(Right(Trim(dataIn(j)), 1) = "M", "3", "9") & "','" & IIf(causal = ZPORTAL.Array_GRP(index).DB_Entrata, 1, 2) & "',@numor,0,0,@extra,'" & Space(4) & "','" & Space(6) & "','" & Space(1) & "',0,'" & Space(1) & "',0,'" & Space(1) & "','" & Space(3) & "','" & Space(4) & "','" & Space(1) & "','" & Space(6) & "','" & Space(4) & "','B','" & Space(1) & "','" & Space(6) & "','" & Space(7) & "','" & Space(20) & "','" & Space(16) & "')"
+                                                            "' , '" & IIf(Right(Trim(dataIn(j)), 1) = "M", "3", "9") & "','" & IIf(verso = ZPORTAL.Array_GRP(index).DB_Entrata, 1, 2) & "',@numor,0,0,@extra,'" & Space(4) & "','" & Space(6) & "','" & Space(1) & "',0,'" & Space(1) & "',0,'" & Space(1) & "','" & Space(3) & "','" & Space(4) & "','" & Space(1) & "','" & Space(6) & "','" & Space(4) & "','B','" & Space(1) & "','" & Space(6) & "','" & Space(7) & "','" & Space(20) & "','" & Space(16) & "')"
                                     cmd_id.ExecuteNonQuery()
                                 End If
                             End If
