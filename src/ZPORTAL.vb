@@ -441,7 +441,7 @@ Public Class ZPORTAL
         Next
     End Sub
     Private Function Registra_Gruppo_Zportal(ByVal index As Integer) As String
-        Dim Strings As String
+        Dim Risposta As String
         Dim url As String = ""
         Dim Mycred As System.Net.NetworkCredential
         Dim Myproxy As System.Net.WebProxy
@@ -464,13 +464,13 @@ Public Class ZPORTAL
             If SSL_DISABLED = "Y" Then
                 System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslerror As System.Net.Security.SslPolicyErrors) True
             End If
-            Strings = registerterminal.usws_fwbregisterterminal_Run(Array_GRP(index).UserName, Array_GRP(index).Password, Array_GRP(index).codiceAmbiente, Array_GRP(index).ID_Group, Array_GRP(index).codiceImpianto, "Z-GATE " & Array_GRP(index).Nome_GRP)
+            Risposta = registerterminal.usws_fwbregisterterminal_Run(Array_GRP(index).UserName, Array_GRP(index).Password, Array_GRP(index).codiceAmbiente, Array_GRP(index).ID_Group, Array_GRP(index).codiceImpianto, "Z-GATE " & Array_GRP(index).Nome_GRP)
             If SSL_DISABLED = "Y" Then
                 System.Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
             End If
 
-            If UCase(Left(Strings, 4)) = "TRUE" Or UCase(Strings) = "FALSE|ALREADY REGISTERED" Then
-                WriteToEventLog(Array_GRP(index).Nome_GRP & " - REGISTRAZIONE GRUPPO: " & Array_GRP(index).ID_Group & " AVVENUTA CON SUCCESSO" & IIf(UCase(Strings) = "FALSE|ALREADY REGISTERED", " (GRUPPO GIA' REGISTRATO PRECEDENTEMENTE)", ""), Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
+            If UCase(Left(Risposta, 4)) = "TRUE" Or UCase(Risposta) = "FALSE|ALREADY REGISTERED" Then
+                WriteToEventLog(Array_GRP(index).Nome_GRP & " - REGISTRAZIONE GRUPPO: " & Array_GRP(index).ID_Group & " AVVENUTA CON SUCCESSO" & IIf(UCase(Risposta) = "FALSE|ALREADY REGISTERED", " (GRUPPO GIA' REGISTRATO PRECEDENTEMENTE)", ""), Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
                 WriteINIString(Array_GRP(index).Nome_GRP, "Z-PORTAL_REGISTERED", "Y", "")
                 Return "Y"
             Else
@@ -478,17 +478,17 @@ Public Class ZPORTAL
                 If SSL_DISABLED = "Y" Then
                     System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslerror As System.Net.Security.SslPolicyErrors) True
                 End If
-                Strings = registerterminal.usws_fwbregisterterminal_Run(Array_GRP(index).UserName, Array_GRP(index).Password, Array_GRP(index).codiceAmbiente, Array_GRP(index).ID_Group, Array_GRP(index).codiceImpianto, "Z-GATE " & Array_GRP(index).Nome_GRP)
+                Risposta = registerterminal.usws_fwbregisterterminal_Run(Array_GRP(index).UserName, Array_GRP(index).Password, Array_GRP(index).codiceAmbiente, Array_GRP(index).ID_Group, Array_GRP(index).codiceImpianto, "Z-GATE " & Array_GRP(index).Nome_GRP)
 
                 If SSL_DISABLED = "Y" Then
                     System.Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
                 End If
-                If UCase(Left(Strings, 4)) = "TRUE" Then
+                If UCase(Left(Risposta, 4)) = "TRUE" Then
                     WriteToEventLog(Array_GRP(index).Nome_GRP & " - REGISTRAZIONE GRUPPO: " & Array_GRP(index).ID_Group & " AVVENUTA CON SUCCESSO", Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
                     WriteINIString(Array_GRP(index).Nome_GRP, "Z-PORTAL_REGISTERED", "Y", "")
                     Return "Y"
                 Else
-                    WriteToEventLog(Array_GRP(index).Nome_GRP & " - REGISTRAZIONE GRUPPO: " & Array_GRP(index).ID_Group & " FALLITA " & Strings, Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
+                    WriteToEventLog(Array_GRP(index).Nome_GRP & " - REGISTRAZIONE GRUPPO: " & Array_GRP(index).ID_Group & " FALLITA " & Risposta, Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
                     WriteINIString(Array_GRP(index).Nome_GRP, "Z-PORTAL_REGISTERED", "N", "")
                     Return "N"
                 End If
@@ -503,7 +503,7 @@ Public Class ZPORTAL
     End Function
     Private Function Richiedi_Configurazione_Terminale(ByVal index As Integer, ByVal Nr_Term As String) As Boolean
         Dim url As String
-        Dim Strings As String
+        Dim Risposta As String
         Dim Mycred As System.Net.NetworkCredential
         Dim Myproxy As System.Net.WebProxy
 
@@ -527,12 +527,12 @@ Public Class ZPORTAL
             If SSL_DISABLED = "Y" Then
                 System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(se As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslerror As System.Net.Security.SslPolicyErrors) True
             End If
-            Strings = getconf.gaws_fgetconf_Run(Array_GRP(index).UserName, Array_GRP(index).Password, Array_GRP(index).codiceAmbiente, Array_GRP(index).ID_Group, Array_GRP(index).codiceImpianto, Nr_Term, "1", "A")
+            Risposta = getconf.gaws_fgetconf_Run(Array_GRP(index).UserName, Array_GRP(index).Password, Array_GRP(index).codiceAmbiente, Array_GRP(index).ID_Group, Array_GRP(index).codiceImpianto, Nr_Term, "1", "A")
             WriteToEventLog(Array_GRP(index).Nome_GRP & " - INVIATO RICHIESTA CONFIGURAZIONE TERMINALE: " & Array_GRP(index).ID_Group & " TERMINALE " & Nr_Term, Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
             If SSL_DISABLED = "Y" Then
                 System.Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
             End If
-            If Left(Strings, 2) = "OK" Then
+            If Left(Risposta, 2) = "OK" Then
                 WriteToEventLog(Array_GRP(index).Nome_GRP & " - RICHIESTA CONFIGURAZIONE TERMINALE AVVENUTA CON SUCCESSO : " & Array_GRP(index).ID_Group & " TERMINALE " & Nr_Term, Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
                 Return True
             Else
