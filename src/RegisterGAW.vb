@@ -20,7 +20,6 @@ Public Class RegisterGAW
 
         Dim j As Integer
         Dim termID As Integer
-        Dim ExtCollection As String
         Dim ris As String
         Dim sSoap As String
 
@@ -31,7 +30,6 @@ Public Class RegisterGAW
                 ' Reset on every pass so the list always reflects the current sent-terminal list
                 ' and FUSO value.
                 Term_List = ""
-                ExtCollection = ""
 
                 ' Check_FUSO_GAW sets this list to Nothing when the time zone changes; in that
                 ' case Term_List stays empty and the request carries empty register info.

@@ -21,13 +21,10 @@ Public Class Ricevi_Anagrafiche
                     ' The match is on "HH:mm" text. A setting of "06:30" fires once at 06:30; a
                     ' setting of "06:15" never fires.
                     If ZPORTAL.Array_GRP(index).Ric_Anag_TIME = Format(Now, "HH:mm") Then
-                        strModulo = ""
-                        Dim keepAlive As Boolean = True
                         Dim tab As String
                         tab = "0000"
                         ' Two command lines joined by CR+LF, each of the form "0|0000-<event>".
                         strModulo = "0|" + tab + "-subjectschanged" + Chr(13) + Chr(10) + "0|" + tab + "-whitelistchanged"
-                        keepAlive = True
                         ' A False return from Copia_Comandi_Keep_Alive is logged as an error; the
                         ' request is not retried until the next matching time.
                         If Not Support.Copia_Comandi_Keep_Alive(ZPORTAL.Array_GRP(index).Path, strModulo) Then

@@ -84,15 +84,9 @@ Public Class Support
             File_Ini = thepath & "\Z-GATE.ini"
         End If
         If Len(Trim(sKey)) Then
-            Dim aux As String
-            aux = Nothing
-            WritePrivateProfileString(sSection, sKey, aux, File_Ini)
+            WritePrivateProfileString(sSection, sKey, Nothing, File_Ini)
         Else
-            Dim aux As String
-            aux = Nothing
-            Dim aux2 As String
-            aux2 = Nothing
-            WritePrivateProfileString(sSection, aux, aux2, File_Ini)
+            WritePrivateProfileString(sSection, Nothing, Nothing, File_Ini)
         End If
     End Sub
     Public Shared Function Elabora_Fuso_Pc() As String
@@ -365,7 +359,6 @@ Public Class Support
         Dim proxyobject As System.Net.WebProxy
         Try
 
-            Dim strSoapMsg As String = xml
             webRequest = System.Net.WebRequest.Create(url)
             utf8Encoding = New System.Text.UTF8Encoding
             requestByteStream = utf8Encoding.GetBytes(xml)

@@ -22,7 +22,6 @@ Partial Class ZPORTAL
         Try
             Dim myPath As String = System.Reflection.Assembly.GetExecutingAssembly.Location
             Dim instArgs() As String = Nothing
-            Dim installCmd As String = ""
             Select Case args.Length
                 Case Is > 0
                     Select Case args(0).ToUpper
