@@ -14,7 +14,7 @@ Public Class Check_FUSO_GAW
                     System.Threading.Thread.Sleep(60000)
                 End While
 
-                If format(Now,"HH:mm") = "02:03" Or format(Now,"HH:mm") = "03:03" Or format(Now,"HH:mm") = "04:03" Then
+                If Format(Now, "HH:mm") = "02:03" Or Format(Now, "HH:mm") = "03:03" Or Format(Now, "HH:mm") = "04:03" Then
                     ' Clears the cached culture and time zone data so Elabora_Fuso_Pc sees the
                     ' current zone instead of the one cached at start.
                     CultureInfo.CurrentCulture.ClearCachedData()
@@ -27,12 +27,12 @@ Public Class Check_FUSO_GAW
                             ' terminal list on its next pass.
                             ZPORTAL.Array_GRP(j).Elenco_Term_GAW_Inviato = Nothing
                         Next
-                        support.WriteToEventLog("RILEVATO CAMBIO FUSO ORARIO PC", "", 1)
+                        Support.WriteToEventLog("RILEVATO CAMBIO FUSO ORARIO PC", "", 1)
                     End If
                 End If
                 System.Threading.Thread.Sleep(3600000)
             Catch ex As Exception
-                support.WriteToEventLog("GET FUSO - " + ex.Message, "", 0)
+                Support.WriteToEventLog("GET FUSO - " + ex.Message, "", 0)
             End Try
         Loop
     End Sub

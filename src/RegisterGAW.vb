@@ -23,7 +23,7 @@ Public Class RegisterGAW
         Dim ris As String
         Dim sSoap As String
 
-        Dim Term_List as String
+        Dim Term_List As String
 
         Do While ZPORTAL.Array_GRP(index).Thread_GAW
             Try
@@ -42,7 +42,7 @@ Public Class RegisterGAW
                     Next
                 End If
 
-                support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - INVIATO RICHIESTA REGISTRAZIONE TERMINALI GAW: " + ZPORTAL.Array_GRP(index).ID_Group + " TERMINALI: " + Term_List.Replace(Chr(10), "-"), ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 1)
+                Support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - INVIATO RICHIESTA REGISTRAZIONE TERMINALI GAW: " + ZPORTAL.Array_GRP(index).ID_Group + " TERMINALI: " + Term_List.Replace(Chr(10), "-"), ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 1)
 
                 sSoap = "<?xml version=""1.0"" encoding=""utf-8""?> "
                 sSoap += "<SOAP-ENV:Envelope xmlns:SOAP-ENV=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"">"
@@ -75,7 +75,7 @@ Public Class RegisterGAW
                     ' The prefix check ignores case, so "ok" or "Ok" followed by any text counts
                     ' as success.
                     If UCase(Left(ris, 2)) = "OK" Then
-                        support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - REGISTRAZIONE TERMINALI GAW: " + ZPORTAL.Array_GRP(index).ID_Group + " AVVENUTA CON SUCCESSO", ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 1)
+                        Support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - REGISTRAZIONE TERMINALI GAW: " + ZPORTAL.Array_GRP(index).ID_Group + " AVVENUTA CON SUCCESSO", ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 1)
                         ZPORTAL.Array_GRP(index).Thread_GAW = False
                         ' This walks Elenco_Term_GAW, not the sent list used to build the request.
                         If Not ZPORTAL.Array_GRP(index).Elenco_Term_GAW Is Nothing Then
@@ -97,16 +97,16 @@ Public Class RegisterGAW
                         ' Waits first and then logs, so each failed attempt is followed by a pause
                         ' of Time_Out_Rec seconds.
                         System.Threading.Thread.Sleep(ZPORTAL.Array_GRP(index).Time_Out_Rec * 1000)
-                        support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - REGISTRAZIONE TERMINALI GAW: " + ZPORTAL.Array_GRP(index).ID_Group + " FALLITA " + ris, ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 0)
+                        Support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - REGISTRAZIONE TERMINALI GAW: " + ZPORTAL.Array_GRP(index).ID_Group + " FALLITA " + ris, ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 0)
                     End If
                 Else
                     System.Threading.Thread.Sleep(ZPORTAL.Array_GRP(index).Time_Out_Rec * 1000)
-                    support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - REGISTRAZIONE TERMINALI GAW: " + ZPORTAL.Array_GRP(index).ID_Group + " FALLITA " + ris, ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 0)
+                    Support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - REGISTRAZIONE TERMINALI GAW: " + ZPORTAL.Array_GRP(index).ID_Group + " FALLITA " + ris, ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 0)
                 End If
 
             Catch ex As Exception
                 ' Written with an empty log path, unlike the group-log writes above.
-                support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - " + ex.Message, "", 0)
+                Support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - " + ex.Message, "", 0)
             End Try
         Loop
     End Sub

@@ -14,7 +14,7 @@ Public Class Ricevi_Anagrafiche
                 If ZPORTAL.Array_GRP(index).Ric_Anag = "Y" And ZPORTAL.Array_GRP(index).Abilitazione = "W" Then
                     ' Polls each minute until the clock reads minute 00 or 30. Because of this,
                     ' Ric_Anag_TIME can only match a time on the hour or the half hour.
-                    While format(Now, "mm") <> "00" And format(Now, "mm") <> "30"
+                    While Format(Now, "mm") <> "00" And Format(Now, "mm") <> "30"
                         System.Threading.Thread.Sleep(60000)
                     End While
 
@@ -28,9 +28,9 @@ Public Class Ricevi_Anagrafiche
                         ' A False return from Copia_Comandi_Keep_Alive is logged as an error; the
                         ' request is not retried until the next matching time.
                         If Not Support.Copia_Comandi_Keep_Alive(ZPORTAL.Array_GRP(index).Path, strModulo) Then
-                            support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - ERRORE DURANTE L'INVIO RICHIESTA RICEZIONE ANAGRAFICHE DA PORTALE", ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 0)
+                            Support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - ERRORE DURANTE L'INVIO RICHIESTA RICEZIONE ANAGRAFICHE DA PORTALE", ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 0)
                         Else
-                            support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - INVIATO RICHIESTA RICEZIONE ANAGRAFICHE DA PORTALE", ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 1)
+                            Support.WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP + " - INVIATO RICHIESTA RICEZIONE ANAGRAFICHE DA PORTALE", ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 1)
                         End If
                     End If
                 End If
@@ -39,7 +39,7 @@ Public Class Ricevi_Anagrafiche
                 ' is disabled, so the conditions are re-checked at each :00 and :30.
                 System.Threading.Thread.Sleep(1800000 - CInt(Now.TimeOfDay.TotalMilliseconds Mod 1800000))
             Catch ex As Exception
-                support.WriteToEventLog("Ricevi_Anagrafiche - " + ZPORTAL.Array_GRP(index).Nome_GRP + " - " + ex.Message, ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 0)
+                Support.WriteToEventLog("Ricevi_Anagrafiche - " + ZPORTAL.Array_GRP(index).Nome_GRP + " - " + ex.Message, ZPORTAL.Array_GRP(index).Path + "LOG\ZPORTAL.log", 0)
             End Try
         Loop
     End Sub
