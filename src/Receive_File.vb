@@ -1127,7 +1127,7 @@ Public Class Receive_File
                         ' name. Word 3 is appended to the name only when it is not numeric.
                         If Term_Model = "T-CONF" Then
                             Dim w_codice As String = ""
-                            Dim w_badge As String = ""
+                            Dim w_nome As String = ""
 
                             If w_riga_input(I).Contains(" ") Then
                                 w_campi = w_riga_input(I).Split(" ")
@@ -1138,17 +1138,17 @@ Public Class Receive_File
                                     End If
 
                                     If J = 2 Then
-                                        w_badge = Trim(w_campi(J))
+                                        w_nome = Trim(w_campi(J))
                                     End If
                                     If J = 3 And IsNumeric(Trim(w_campi(J))) = False Then
-                                        w_badge = w_badge & " " & Trim(w_campi(J))
+                                        w_nome = w_nome & " " & Trim(w_campi(J))
                                     End If
                                 Next
-                                w_badge = Replace(w_badge, "�", "e'")
+                                w_nome = Replace(w_nome, "�", "e'")
                                 num_z = Right(New String("0", 10) & w_codice, 10)
                                 w_seconda_riga = num_z
                                 w_prima_riga = "0_" & Right(New String("0", 16) & w_codice, 16) & "_0000000000_" & num_z & "_0000000000_0000000000_1_00"
-                                w_seconda_riga = w_seconda_riga & "_" & "0000" & "_" & Left(w_badge & New String(" ", 20), 20) & "_0000000000_0000000000_1_0_0000000000"
+                                w_seconda_riga = w_seconda_riga & "_" & "0000" & "_" & Left(w_nome & New String(" ", 20), 20) & "_0000000000_0000000000_1_0_0000000000"
 
                             End If
                         Else
