@@ -12,7 +12,7 @@ Public Class GetURLGAW
         ' between passes.
         While Not ZPORTAL.Array_GRP(index).GAW_Ottenuto_URL
             Try
-                Dim Codice_Attivazione As String
+                Dim Risposta As String
 
                 Dim url_gaw As String
                 Dim ws_url As String
@@ -47,7 +47,7 @@ Public Class GetURLGAW
                     ' already end with "/" for the endpoint path to be formed correctly.
                     oWSGAW.Url = ws_url & "usws_fwbgetfederatedapplicationinfo"
 
-                    Codice_Attivazione = oWSGAW.usws_fwbgetfederatedapplicationinfo_Run(ZPORTAL.Array_GRP(index).UserName, ZPORTAL.Array_GRP(index).Password, ZPORTAL.Array_GRP(index).codiceAmbiente, ZPORTAL.Array_GRP(index).ID_Group, ZPORTAL.Array_GRP(index).codiceImpianto)
+                    Risposta = oWSGAW.usws_fwbgetfederatedapplicationinfo_Run(ZPORTAL.Array_GRP(index).UserName, ZPORTAL.Array_GRP(index).Password, ZPORTAL.Array_GRP(index).codiceAmbiente, ZPORTAL.Array_GRP(index).ID_Group, ZPORTAL.Array_GRP(index).codiceImpianto)
                     WriteToEventLog(ZPORTAL.Array_GRP(index).Nome_GRP & " - INVIATO RICHIESTA GETFEDERATEDAPPLICATIONINFO: " & ZPORTAL.Array_GRP(index).ID_Group, ZPORTAL.Array_GRP(index).Path & "LOG\ZPORTAL.log", 1)
 
                     If ZPORTAL.SSL_DISABLED = "Y" Then
@@ -58,7 +58,7 @@ Public Class GetURLGAW
                     ' The reply is read as lines separated by line feeds. Only the first line
                     ' starting with "GAW" is used, and the second of its pipe-separated fields
                     ' holds the address.
-                    aa_aziende = Codice_Attivazione.Split(vbLf)
+                    aa_aziende = Risposta.Split(vbLf)
                     For i As Integer = 0 To aa_aziende.Count - 1
                         If Left(aa_aziende(i), 3) = "GAW" Then
                             Dim aa_aziende_indirizzi() As String
